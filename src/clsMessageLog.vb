@@ -66,29 +66,29 @@ Public Class clsMessageLog
             'if log file need to be pointed to 1 of next day filename
             If blnForTomorrow = False Then
                 Dim strDateToPostFix As String = "-" & CStr(Today.Month) & "-" & CStr(Today.Year) & ".txt"
-                strControllerLogFile = str_iBellRootPath & "\Log Files\Controller Plus Log\ControllerPlusLog" & strDateToPostFix
-                strAlarmLogFile = str_iBellRootPath & "\Log Files\Alarm Log\AlarmLog" & strDateToPostFix
-                strSchedulerLogFile = str_iBellRootPath & "\Log Files\Scheduler Plus Log\SchedulerPlusLog" & strDateToPostFix
+                strControllerLogFile = str_iBellRootPath & "/Log Files/Controller Plus Log/ControllerPlusLog" & strDateToPostFix
+                strAlarmLogFile = str_iBellRootPath & "/Log Files/Alarm Log/AlarmLog" & strDateToPostFix
+                strSchedulerLogFile = str_iBellRootPath & "/Log Files/Scheduler Plus Log/SchedulerPlusLog" & strDateToPostFix
             End If
 
-            If Not Directory.Exists(str_iBellRootPath & "\Log Files\Controller Plus Log") Then
-                Directory.CreateDirectory(str_iBellRootPath & "\Log Files\Controller Plus Log")
+            If Not Directory.Exists(str_iBellRootPath & "/Log Files/Controller Plus Log") Then
+                Directory.CreateDirectory(str_iBellRootPath & "/Log Files/Controller Plus Log")
                 ObjWriter = File.CreateText(strControllerLogFile)
                 ObjWriter.Close()
             ElseIf (Not File.Exists(strControllerLogFile)) Then
                 ObjWriter = File.CreateText(strControllerLogFile)
                 ObjWriter.Close()
             End If
-            If Not Directory.Exists(str_iBellRootPath & "\Log Files\Alarm Log") Then
-                Directory.CreateDirectory(str_iBellRootPath & "\Log Files\Alarm Log")
+            If Not Directory.Exists(str_iBellRootPath & "/Log Files/Alarm Log") Then
+                Directory.CreateDirectory(str_iBellRootPath & "/Log Files/Alarm Log")
                 ObjWriter = File.CreateText(strAlarmLogFile)
                 ObjWriter.Close()
             ElseIf (Not File.Exists(strAlarmLogFile)) Then
                 ObjWriter = File.CreateText(strAlarmLogFile)
                 ObjWriter.Close()
             End If
-            If Not Directory.Exists(str_iBellRootPath & "\Log Files\Scheduler Plus Log") Then
-                Directory.CreateDirectory(str_iBellRootPath & "\Log Files\Scheduler Plus Log")
+            If Not Directory.Exists(str_iBellRootPath & "/Log Files/Scheduler Plus Log") Then
+                Directory.CreateDirectory(str_iBellRootPath & "/Log Files/Scheduler Plus Log")
                 ObjWriter = File.CreateText(strSchedulerLogFile)
                 ObjWriter.Close()
             ElseIf (Not File.Exists(strSchedulerLogFile)) Then
@@ -110,19 +110,19 @@ Public Class clsMessageLog
             'Form the date postfix of the log file names
             Dim strDateToPostFix As String = "-" & CStr(dtDate.Month) & "-" & CStr(dtDate.Year) & ".txt"
             'append postfix to current filename of all type of logs
-            strControllerLogFile = str_iBellRootPath & "\Log Files\Controller Plus Log\ControllerPlusLog" & strDateToPostFix
-            strAlarmLogFile = str_iBellRootPath & "\Log Files\Alarm Log\AlarmLog" & strDateToPostFix
-            strSchedulerLogFile = str_iBellRootPath & "\Log Files\Scheduler Plus Log\SchedulerPlusLog" & strDateToPostFix
+            strControllerLogFile = str_iBellRootPath & "/Log Files/Controller Plus Log/ControllerPlusLog" & strDateToPostFix
+            strAlarmLogFile = str_iBellRootPath & "/Log Files/Alarm Log/AlarmLog" & strDateToPostFix
+            strSchedulerLogFile = str_iBellRootPath & "/Log Files/Scheduler Plus Log/SchedulerPlusLog" & strDateToPostFix
             CheckAndCreateLogFiles(True)
 
-            If Directory.Exists(str_iBellRootPath & "\Log Files\Scheduler Plus Log") Then
-                Call RemoveOldLogFiles("Log Files\Scheduler Plus Log", dtDate)
+            If Directory.Exists(str_iBellRootPath & "/Log Files/Scheduler Plus Log") Then
+                Call RemoveOldLogFiles("Log Files/Scheduler Plus Log", dtDate)
             End If
-            If Directory.Exists(str_iBellRootPath & "\Log Files\Controller Plus Log") Then
-                Call RemoveOldLogFiles("Log Files\Controller Plus Log", dtDate)
+            If Directory.Exists(str_iBellRootPath & "/Log Files/Controller Plus Log") Then
+                Call RemoveOldLogFiles("Log Files/Controller Plus Log", dtDate)
             End If
-            If Directory.Exists(str_iBellRootPath & "\Log Files\Alarm Log") Then
-                Call RemoveOldLogFiles("Log Files\Alarm Log", dtDate)
+            If Directory.Exists(str_iBellRootPath & "/Log Files/Alarm Log") Then
+                Call RemoveOldLogFiles("Log Files/Alarm Log", dtDate)
             End If
         Catch ex As Exception
             MessageBox.Show("ManageSystemLogfiles() Exception: " & ex.Message)
@@ -133,7 +133,7 @@ Public Class clsMessageLog
         Try
             Dim FileCreationTime As Date
             'Get all the files in the log folder
-            Dim LogFiles As String() = Directory.GetFiles(str_iBellRootPath & "\" & strLogFolder)
+            Dim LogFiles As String() = Directory.GetFiles(str_iBellRootPath & "/" & strLogFolder)
 
             'Check if any file exists in the folder. If no file exists return without deleting any file
             If LogFiles.Length > 0 Then

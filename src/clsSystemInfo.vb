@@ -24,9 +24,9 @@ Public Class clsSystemInfo
 
     Public Sub New(ByVal strRootPath As String)
         str_drameLioRootPath = strRootPath
-        str_drameLioDB_FolderPath = str_drameLioRootPath & "\Database"
-        strAccdbPath = str_drameLioRootPath & "\Database\drameLioPlusDB.accdb"
-        strMdbPath = str_drameLioRootPath & "\Database\drameLioPlusDB.mdb"
+        str_drameLioDB_FolderPath = str_drameLioRootPath & "/Database"
+        strAccdbPath = str_drameLioRootPath & "/Database/drameLioPlusDB.accdb"
+        strMdbPath = str_drameLioRootPath & "/Database/drameLioPlusDB.mdb"
         ' Stays empty until CheckDatabase finds a database file.
         str_drameLioDB_ConnectionString = ""
         objMessage = New clsMessageLog

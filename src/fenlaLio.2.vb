@@ -31,10 +31,6 @@ Partial Public Class fenlaLio
     Private blnDrillIsRunning As Boolean
     Private blnAllClearIsRunning As Boolean
     Private blnIsMobileAlarmSet As Boolean
-    ''' <summary>
-    ''' This is the Windows WM_DEVICECHANGE wParam value for a cancelled configuration change.
-    ''' </summary>
-    Public Const DBT_CONFIGCHANGECANCELED As Integer = 25
 #End Region
 
     Private strMessage As String ' string of message for iBellserver
@@ -141,7 +137,7 @@ Partial Public Class fenlaLio
         ' Checking ringtone audio settings 
         Try
             ' check if an mp3 or wav file is available
-            strRingtonAudio = str_iBellRoot & "\Audio Files\BellRingtone"
+            strRingtonAudio = str_iBellRoot & "/Audio Files/BellRingtone"
 
             ' The mp3 file takes priority when both an mp3 and a wav ringtone exist.
             ' PlayBellRington uses the same order.
@@ -175,13 +171,13 @@ Partial Public Class fenlaLio
         ' The flag stays False on every path except i = 0, including when an exception is thrown.
         blnAlarmAudioIsAccessible = False
         Try
-            Dim strFolder As String = str_iBellRoot & "\Audio Files"
+            Dim strFolder As String = str_iBellRoot & "/Audio Files"
 
             If Not Directory.Exists(strFolder) Then
                 i = 1
             Else
                 ' check if mp3 file is available for primary alarm
-                Dim strFireAlarm As Object = strFolder & "\Fire-Alarm"
+                Dim strFireAlarm As Object = strFolder & "/Fire-Alarm"
                 If Not (File.Exists(strFireAlarm & ".mp3") OrElse _
                         File.Exists(strFireAlarm & ".wav")) Then
 
@@ -189,7 +185,7 @@ Partial Public Class fenlaLio
                     i = 2
                 End If
 
-                Dim strLockdownAlarm As Object = strFolder & "\Lockdown-Alarm"
+                Dim strLockdownAlarm As Object = strFolder & "/Lockdown-Alarm"
                 If Not (File.Exists(strLockdownAlarm & ".mp3") OrElse _
                         File.Exists(strLockdownAlarm & ".wav")) Then
                     ' Reaching here with i <> 0 means the fire alarm was already found missing (i
@@ -218,7 +214,7 @@ Partial Public Class fenlaLio
         blnBellRingtonIsPlaying = False
         Dim strRingtonFile As String
         Try
-            strRingtonFile = str_iBellRoot & "\Audio Files\BellRingtone"
+            strRingtonFile = str_iBellRoot & "/Audio Files/BellRingtone"
 
             If File.Exists(strRingtonFile & ".mp3") Then
                 strRingtonFile = strRingtonFile & ".mp3"
@@ -226,7 +222,7 @@ Partial Public Class fenlaLio
                 strRingtonFile = strRingtonFile & ".wav"
             Else
                 Dim strMessage1 As String = _
-                    "* Error: The rington file BellRingtone is not found in the folder: " & str_iBellRoot & "\Audio Files"
+                    "* Error: The rington file BellRingtone is not found in the folder: " & str_iBellRoot & "/Audio Files"
                 Dim strMessage2 As String = "* Warning: The bell rington is not operational."
 
                 logControllerMessageAndAddToStatusBox(strMessage1)
@@ -270,11 +266,11 @@ Partial Public Class fenlaLio
 
             ' AudioFileName must include its extension, because it is checked as given with no
             ' mp3/wav fallback.
-            strAlarmFileName = str_iBellRoot & "\Audio Files\" & strAudioFileName
+            strAlarmFileName = str_iBellRoot & "/Audio Files/" & strAudioFileName
             If Not File.Exists(strAlarmFileName) Then
                 ' alrm audio file does not exist
                 strMessage1 = "* Error: The alarm audio file " & strAudioFileName & " is not found in the folder: " & _
-                    str_iBellRoot & "\Audio Files"
+                    str_iBellRoot & "/Audio Files"
                 strMessage2 = "* Warning: The alarm " & objAlarmAudio.Name & " is not operational."
 
                 logControllerMessageAndAddToStatusBox(strMessage1)

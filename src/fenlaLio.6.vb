@@ -147,12 +147,12 @@ Partial Public Class fenlaLio
 				Exit Sub
 			End If
 
-			If Not System.IO.File.Exists(strTrafficLightImageFolderPath & "\" & strImageName) Then
+			If Not System.IO.File.Exists(strTrafficLightImageFolderPath & "/" & strImageName) Then
 				logControllerMessageAndAddToStatusBox("* Error: the " & strImageName & " file is not found.")
 				Exit Sub
 			End If
 
-			pctrboxIndictorRGY.Image = System.Drawing.Image.FromFile(strTrafficLightImageFolderPath & "\" & strImageName)
+			pctrboxIndictorRGY.Image = System.Drawing.Image.FromFile(strTrafficLightImageFolderPath & "/" & strImageName)
 		Catch ex As Exception
 			logControllerMessageAndAddToStatusBox(" ChangeTrafficLightImage() Exception: " & ex.Message)
 		End Try

@@ -412,7 +412,6 @@ Partial Public Class fenlaLio
         Return blnRtnValue
     End Function
 
-    Private Delegate Sub StopAlarmByMobileUserCallback(ByVal [msg] As String)
 
     Protected Sub StopAlarmByMobileUser()
         ' This is checked before Invoke so no call is marshalled to a form that is closing.
@@ -455,7 +454,6 @@ Partial Public Class fenlaLio
         End If
     End Sub
 
-    Private Delegate Sub RunAllClearByMobileOrDrillCallback(ByVal [msg] As String)
 
     Protected Sub RunAllClearByMobileOrDrill()
         If blnControllerIsClosing Then
@@ -856,7 +854,6 @@ Partial Public Class fenlaLio
         End Try
     End Sub
 
-    Private Delegate Sub RunFireAlarmByMoblieOrDrillCallback(ByVal [msg] As String)
 
     Protected Sub RunFireAlarmByMoblieOrDrill()
         Dim strMessage As String = ""
@@ -909,7 +906,6 @@ Partial Public Class fenlaLio
         End Try
     End Sub
 
-    Private Delegate Sub RunLockdownAlarmByMoblieOrDrillCallback(ByVal [msg] As String)
     Protected Sub RunLockdownAlarmByMoblieOrDrill()
         Dim strMessage As String = ""
         Dim blnRequesterIsIsMobileAlarmUser As Boolean = blnIsMobileAlarmUser

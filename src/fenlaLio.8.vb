@@ -678,7 +678,7 @@ Partial Public Class fenlaLio
 
                             Try
                                 ' Verify if the id is acceptable if the connection id is authenticated
-                                If Not dicAuthenticatedConnections(intCurrentConnectionId) Then
+                                If Not isConnectionValid(intCurrentConnectionId) Then
                                     ' Sending an error to the client
                                     SendMessage(objSocket, strcstInfoSessionEnded)
                                     logAlarmMessageAndAddToStatusBox("An alarm request was rejected for connection exit of the connection with ID: " & intCurrentConnectionId)

@@ -18,7 +18,6 @@ Partial Public Class fenlaLio
     Protected Const strcstInvalidData As String = "Invalid input data."
     Protected Const strcstReplyPrefix As String = "Reply|"
     Protected Const strcstInfoEmptyUsernameOrPassword As String = "Info|Empty username or password is invalid.|0$"
-    Protected Const strcstExceedLoginLimit As String = "Info|Login limit exceeded.|<SERVER_TOKEN>$"
 
     Private strUsername As String
 

@@ -85,7 +85,7 @@ Partial Public Class fenlaLio
             blnDrillScheduleIsPaused = False
             blnDrillIsRunning = False
             intOperationStatus = -1
-            strTrafficLightImageFolderPath = str_iBellRoot & "\Image Files"
+            strTrafficLightImageFolderPath = str_iBellRoot & "/Image Files"
             objLog = New clsMessageLog(str_iBellRoot)
             objLog.ManageSystemLogfiles(Today)
             ' The logger is created first so that this message and every later start-up failure
