@@ -126,16 +126,21 @@ Public Class Controller
     End Function
 
     ' Plays the setup program's part: edits the database directly.
-    Public Shared Sub Sql(ByVal strRoot As String, ByVal strSql As String, ByVal ParamArray objValues() As Object)
+    Public Shared Function Sql(ByVal strRoot As String, ByVal strSql As String, ByVal ParamArray objValues() As Object) As Object
         Using objConn As New SqliteConnection("Data Source=" & Path.Combine(strRoot, "Database", "drameLioPlusDB.accdb"))
             objConn.Open()
             Using objCmd As New SqliteCommand(strSql, objConn)
                 For i As Integer = 0 To objValues.Length - 1
                     objCmd.Parameters.Add(New SqliteParameter(CStr(i + 1), objValues(i)))
                 Next
-                objCmd.ExecuteNonQuery()
+                Return objCmd.ExecuteScalar()
             End Using
         End Using
+    End Function
+
+    ' Today's row of the bell timetable, in the table of this year's parity.
+    Public Shared Sub AddBellDay(ByVal strRoot As String, ByVal strBellSettings As String)
+        Sql(strRoot, "INSERT INTO " & If(Today.Year Mod 2 = 1, "SpecificDayOdd", "SpecificDayEven") & " (Day_No, Bell_Date, Bell_Settings) VALUES (?1, ?2, ?3)", Today.DayOfYear, Today.ToString("yyyy-MM-dd"), strBellSettings)
     End Sub
 
     ''' <summary>
@@ -206,3 +211,28 @@ Public Class Controller
         Dispose()
     End Sub
 End Class
+
+''' <summary>
+''' The USB relay stand-in (stubs/relay.sh) and the relay commands it has received, in hex.
+''' </summary>
+Public Module Relay
+    Public ReadOnly LogFile As String = Path.Combine(Path.GetTempPath(), "fenlaLio-relay.log")
+
+    Public Sub Start()
+        File.Delete(LogFile)
+        Run("start """ & LogFile & """")
+    End Sub
+
+    Public Sub [Stop]()
+        Run("stop")
+    End Sub
+
+    Private Sub Run(ByVal strArgs As String)
+        Dim strScript As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "relay.sh")
+        Process.Start(New ProcessStartInfo("bash", """" & strScript & """ " & strArgs) With {.UseShellExecute = False}).WaitForExit()
+    End Sub
+
+    Public Function Commands() As String
+        Return If(File.Exists(LogFile), BitConverter.ToString(File.ReadAllBytes(LogFile)).Replace("-", ""), "")
+    End Function
+End Module
