@@ -106,6 +106,11 @@ Partial Public Class fenlaLio
                     blnIsMobileAlarmServerStarted = False
                     Me.logControllerMessageAndAddToStatusBox(">> Mobile Alarm Control was unset and the server is stopped.")
                     objLog.TraceLog(">> Mobile Alarm Control was unset and the server is stopped.", "Alarm Log")
+                    ' The server waits in AcceptTcpClient: this last connection lets it see the
+                    ' setting and exit.
+                    Using objLastConnection As New System.Net.Sockets.TcpClient
+                        objLastConnection.Connect(localAddr, intcstPort)
+                    End Using
                 End If
             End If
         Catch ex As Exception

@@ -205,7 +205,9 @@ Public Class Controller
     ' Closes the form as the Exit button does, without asking.
     Public Sub Quit()
         CallMethod(Me, "StopAllTimersAndAudioPlayersForCloseController")
+        SetField(Me, "blnIsMobileAlarmSet", False)
         CallMethod(Me, "ProcessMobileAlarmSetting", False)
+        WaitFor(Function() Not bgwWorkerOnServer.IsBusy)
         SetField(Me, "blnControllerIsClosing", True)
         Close()
         Dispose()
