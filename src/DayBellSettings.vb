@@ -99,6 +99,7 @@ Public Class DayBellSettings
             Return strBellString
         End Get
         Set(ByVal value As String)
+            strBellString = value
             If (String.IsNullOrEmpty(value)) Then
                 intBellNum = 0
                 ltBells.Clear()

@@ -202,6 +202,11 @@ Public Class Controller
         Return f
     End Function
 
+    ' A window message, as Windows hands it to the form.
+    Public Sub HandleMessage(ByRef m As Message)
+        WndProc(m)
+    End Sub
+
     ' Closes the form as the Exit button does, without asking.
     Public Sub Quit()
         CallMethod(Me, "StopAllTimersAndAudioPlayersForCloseController")
