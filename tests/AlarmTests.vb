@@ -33,8 +33,7 @@ Public Class AlarmTests
     Public Sub FireRingsItsPatternUntilClearedThenAllClearRunsAndTheSchedulesResume()
         Relay.Start()
         Dim strRoot As String = Controller.NewRootWithDatabase()
-        Controller.Sql(strRoot, "UPDATE Alarm SET Alarm_Pattern = '1+1|#1' WHERE Alarm_Name = 'Fire' AND IsBell_Alarm = 1")
-        Controller.Sql(strRoot, "UPDATE Alarm SET Alarm_Pattern = '1+0|#1' WHERE Alarm_Name = 'All Clear' AND IsBell_Alarm = 1")
+        Controller.ShortenBellAlarms(strRoot)
         Dim objForm As Controller = Controller.Open(strRoot)
         Try
             Answers.Enqueue("Yes")
@@ -108,11 +107,9 @@ Public Class AlarmTests
     Public Sub TheDaysDrillPausesTheTimetableRunsItsAlarmAndItsAllClear()
         Relay.Start()
         Dim strRoot As String = Controller.NewRootWithDatabase()
-        Controller.Sql(strRoot, "UPDATE Alarm SET Alarm_Pattern = '1+1|#1' WHERE Alarm_Name = 'Fire' AND IsBell_Alarm = 1")
-        Controller.Sql(strRoot, "UPDATE Alarm SET Alarm_Pattern = '1+0|#1' WHERE Alarm_Name = 'All Clear' AND IsBell_Alarm = 1")
+        Controller.ShortenBellAlarms(strRoot)
         Dim dtDrill As Date = Now.AddSeconds(3)
-        Controller.Sql(strRoot, "INSERT INTO AlarmDrills (Drill_Date, IsBell_Alarm, Drill_Settings) VALUES (?1, 1, ?2)", Today.ToString("yyyy-MM-dd"),
-                       "D|1^Fire@" & dtDrill.ToString("HH:mm:ss") & "~All Clear@" & dtDrill.AddSeconds(6).ToString("HH:mm:ss") & "|")
+        Controller.AddDrillDay(strRoot, dtDrill, dtDrill.AddSeconds(6))
         Dim objForm As Controller = Controller.Open(strRoot)
         Try
             Assert.Contains("Fire alarm drill start time: " & dtDrill.ToLongTimeString, StatusLines(objForm))
@@ -133,9 +130,8 @@ Public Class AlarmTests
     <Fact>
     Public Sub PausingTheDrillScheduleAsksForALoginAndResumingReloadsTodaysDrills()
         Dim strRoot As String = Controller.NewRootWithDatabase()
-        Dim dtDrill As Date = Now.AddMinutes(10)
-        Controller.Sql(strRoot, "INSERT INTO AlarmDrills (Drill_Date, IsBell_Alarm, Drill_Settings) VALUES (?1, 1, ?2)", Today.ToString("yyyy-MM-dd"),
-                       "D|1^Fire@" & dtDrill.ToString("HH:mm:ss") & "~All Clear@" & dtDrill.AddMinutes(1).ToString("HH:mm:ss") & "|")
+        Dim dtDrill As Date = Now.AddMinutes(2)
+        Controller.AddDrillDay(strRoot, dtDrill, dtDrill.AddMinutes(1))
         Dim objForm As Controller = Controller.Open(strRoot)
         Try
             objForm.btnPauseOrResumeDrillSchedule.PerformClick()

@@ -71,7 +71,7 @@ Public Class BellTests
     <Fact>
     Public Sub PausingTheTimetableAsksForALoginAndResumingReschedules()
         Dim strRoot As String = Controller.NewRootWithDatabase()
-        Dim dtBell As Date = Now.AddMinutes(10)
+        Dim dtBell As Date = Now.AddMinutes(2)
         Controller.AddBellDay(strRoot, BellAt(1, dtBell, 5))
         Dim objForm As Controller = Controller.Open(strRoot)
         Try

@@ -138,6 +138,18 @@ Public Class Controller
         End Using
     End Function
 
+    ' Today's drill row for bell alarms: the alarm at one time and its All Clear at another.
+    Public Shared Sub AddDrillDay(ByVal strRoot As String, ByVal dtAlarm As Date, ByVal dtClear As Date)
+        Sql(strRoot, "INSERT INTO AlarmDrills (Drill_Date, IsBell_Alarm, Drill_Settings) VALUES (?1, 1, ?2)", Today.ToString("yyyy-MM-dd"),
+            "D|1^Fire@" & dtAlarm.ToString("HH:mm:ss") & "~All Clear@" & dtClear.ToString("HH:mm:ss") & "|")
+    End Sub
+
+    ' Short bell patterns for Fire and All Clear, so that a test sees them loop and end.
+    Public Shared Sub ShortenBellAlarms(ByVal strRoot As String)
+        Sql(strRoot, "UPDATE Alarm SET Alarm_Pattern = '1+1|#1' WHERE Alarm_Name = 'Fire' AND IsBell_Alarm = 1")
+        Sql(strRoot, "UPDATE Alarm SET Alarm_Pattern = '1+0|#1' WHERE Alarm_Name = 'All Clear' AND IsBell_Alarm = 1")
+    End Sub
+
     ' Today's row of the bell timetable, in the table of this year's parity.
     Public Shared Sub AddBellDay(ByVal strRoot As String, ByVal strBellSettings As String)
         Sql(strRoot, "INSERT INTO " & If(Today.Year Mod 2 = 1, "SpecificDayOdd", "SpecificDayEven") & " (Day_No, Bell_Date, Bell_Settings) VALUES (?1, ?2, ?3)", Today.DayOfYear, Today.ToString("yyyy-MM-dd"), strBellSettings)

@@ -25,7 +25,7 @@ Public Class UpdateAndExitTests
         Dim strRoot As String = Controller.NewRootWithDatabase()
         Dim objForm As Controller = Controller.Open(strRoot)
         Try
-            Dim dtBell As Date = Now.AddMinutes(10)
+            Dim dtBell As Date = Now.AddMinutes(2)
             Controller.AddBellDay(strRoot, "1@" & dtBell.ToString("HH:mm:ss") & "^5|")
             Logins.Enqueue({"teacher", "teacher"})
             objForm.btnPauseOrResumeTimetable.PerformClick()
@@ -41,8 +41,7 @@ Public Class UpdateAndExitTests
             Assert.Contains("Alarm settings are updated as requested.", StatusLines(objForm))
             Assert.Equal({"Earthquake", "Evacuation"}, objForm.lstboxAlarmNames.Items.Cast(Of String)())
 
-            Controller.Sql(strRoot, "INSERT INTO AlarmDrills (Drill_Date, IsBell_Alarm, Drill_Settings) VALUES (?1, 1, ?2)", Today.ToString("yyyy-MM-dd"),
-                           "D|1^Fire@" & dtBell.ToString("HH:mm:ss") & "~All Clear@" & dtBell.AddMinutes(1).ToString("HH:mm:ss") & "|")
+            Controller.AddDrillDay(strRoot, dtBell, dtBell.AddMinutes(1))
             RequestUpdate(objForm, 4)
             Assert.Contains("Drill data is updated as requested.", StatusLines(objForm))
             Assert.True(objForm.DrillSchedulingTimer.Enabled)
@@ -65,7 +64,7 @@ Public Class UpdateAndExitTests
         Dim strRoot As String = Controller.NewRootWithDatabase()
         Dim objForm As Controller = Controller.Open(strRoot)
         Try
-            Controller.AddBellDay(strRoot, "1@" & Now.AddMinutes(10).ToString("HH:mm:ss") & "^5|")
+            Controller.AddBellDay(strRoot, "1@" & Now.AddMinutes(2).ToString("HH:mm:ss") & "^5|")
             Controller.Sql(strRoot, "INSERT INTO Alarm (Alarm_Name, Alarm_Pattern, IsBell_Alarm) VALUES ('Earthquake', '1+1|#1', 1)")
             Controller.Sql(strRoot, "UPDATE SystemInfo SET Set_Mobile_Alarm = 1")
             CallMethod(objForm, "CheckUpdateTimer_Tick", objForm, EventArgs.Empty)
