@@ -143,6 +143,7 @@ Public Class fclsLoginControllerPlus
                     'This invalid user already attempted 5 times, return failure
                     Me.DialogResult = DialogResult.Abort
                     Me.Close()
+                    Exit Sub
                 Else
                     MsgBox("This operation needs administrator to sign up.")
                     Exit Sub

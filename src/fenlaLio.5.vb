@@ -96,8 +96,8 @@ Partial Public Class fenlaLio
                 objLogin = New fclsLoginControllerPlus(True, True)
                 Dim loginResult As Integer = objLogin.ShowDialog
                 ' The login result is compared with DialogResult values: 7 is No (no exit
-                ' permission), 2 is Cancel, 1 is OK.
-                If loginResult = 7 Then
+                ' permission), 3 is Abort (five refused tries), 2 is Cancel, 1 is OK.
+                If loginResult = 7 Or loginResult = 3 Then
                     objLog.ModelessDisplayAndLog("You do not have permission to exit the iBell Controller Plus program.", "Controller Plus Log")
                     Exit Sub
                 ElseIf loginResult = 2 Then

@@ -124,6 +124,15 @@ Public Class UpdateAndExitTests
             Assert.Contains("This operation needs administrator to sign up.", Messages)
             Assert.True(objForm.Visible)
 
+            ' The fifth try of an ordinary user ends the login as refused.
+            Answers.Enqueue("Yes")
+            For i As Integer = 1 To 5
+                Logins.Enqueue({"teacher", "teacher"})
+            Next
+            objForm.btnExitController.PerformClick()
+            Assert.Contains("You do not have permission to exit the iBell Controller Plus program.", Messages)
+            Assert.True(objForm.Visible)
+
             Answers.Enqueue("Yes")
             Logins.Enqueue({"administrator", "admin"})
             objForm.btnExitController.PerformClick()
