@@ -514,6 +514,8 @@ Partial Public Class fenlaLio
                             ' StopAlarm above has cleared blnAlarmIsRunning, so "All Clear"
                             ' reaches the lookups unchanged.
                             If StartEmergencyAlarmOrAllClear("All Clear") Then
+                                ' RunBellAlarm has paused the schedules, which clears the flag.
+                                blnAllClearIsRunning = True
                                 strMessage = "All Clear started."
                             Else
                                 strMessage = "* Warming: Running All Clear failed."

@@ -40,6 +40,7 @@ Public Class MobileTests
 
     <Fact>
     Public Sub AVerifiedUserRunsFireStopAndAllClear()
+        Relay.Start()
         Dim objForm As Controller = OpenWithServer()
         Try
             Assert.Equal("Yes", objForm.txtboxMobileAlarmNote.Text)
@@ -55,14 +56,18 @@ Public Class MobileTests
             Assert.Equal("Reply|Stop Alarm applied|" & strID & "$", Ask("AlarmOption|Stop Alarm|" & strID & "$"))
             Assert.True(WaitFor(Function() StatusLines(objForm).Contains("The alarm is stopped by a mobile alarm user.")))
             Assert.False(CBool(Field(objForm, "blnAlarmIsRunning")))
+            Dim intStopped As Integer = Relay.Commands().Length
 
             Assert.Equal("Reply|All Clear applied|" & strID & "$", Ask("AlarmOption|All Clear|" & strID & "$"))
             Assert.True(WaitFor(Function() StatusLines(objForm).Contains("All-Clear is run by a mobile alarm user.")))
             Assert.True(WaitFor(Function() StatusLines(objForm).Contains("All Clear started.")))
+            Assert.True(WaitFor(Function() StatusLines(objForm).Contains("All Clear finished."), 15000))
+            Assert.Contains("FF0101", Relay.Commands().Substring(intStopped))
             Dim strAlarmLog As String = File.ReadAllText(Directory.GetFiles(Path.Combine(CStr(Field(objForm, "str_iBellRoot")), "Log Files", "Alarm Log"))(0))
             Assert.Contains("* Fire alarm applied by a mobile alarm user.", strAlarmLog)
         Finally
             objForm.Quit()
+            Relay.Stop()
         End Try
     End Sub
 
