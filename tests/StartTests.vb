@@ -29,6 +29,30 @@ Public Class StartTests
         End Try
     End Sub
 
+    ' The README's start, twice: the second copy is refused before it logs its start.
+    <Fact>
+    Public Sub ASecondCopyIsRefusedWhileOneRuns()
+        Dim strProgram As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/bin/Debug/net48"))
+        Dim strLogs As String = Path.Combine(strProgram, "Log Files")
+        Dim strLog As String = Path.Combine(strLogs, "Controller Plus Log")
+        Dim objInfo As New ProcessStartInfo(Path.Combine(strProgram, "fenlaLio"), "fenlaLio.exe") With {.WorkingDirectory = strProgram, .UseShellExecute = False}
+        Dim fnStarts As Func(Of Integer) = Function() If(Directory.Exists(strLog), Directory.GetFiles(strLog).Sum(Function(f) Text.RegularExpressions.Regex.Matches(File.ReadAllText(f), "Start of iBell").Count), 0)
+        If Directory.Exists(strLogs) Then Directory.Delete(strLogs, True)
+        Dim objFirst As Process = Process.Start(objInfo), objSecond As Process = Nothing
+        Try
+            Dim objWatch As Stopwatch = Stopwatch.StartNew()
+            Assert.True(WaitFor(Function() fnStarts() = 1, 30000))
+            objSecond = Process.Start(objInfo)
+            Pump(Math.Max(5000, 3 * CInt(objWatch.ElapsedMilliseconds)))
+            Assert.Equal(1, fnStarts())
+        Finally
+            For Each objProcess As Process In {objFirst, objSecond}
+                If objProcess IsNot Nothing AndAlso Not objProcess.HasExited Then objProcess.Kill()
+            Next
+            If Directory.Exists(strLogs) Then Directory.Delete(strLogs, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SystemDataIsShownBehindTheLicence()
         Dim strRoot As String = Controller.NewRootWithDatabase()
