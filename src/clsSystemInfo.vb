@@ -53,7 +53,7 @@ Public Class clsSystemInfo
 
     ''' <summary>
     ''' Sets the connection string, so it must run before DbConnectionString is used. Returns False
-    ''' when the folder is missing or the check throws.
+    ''' when the folder or its database file is missing, or the check throws.
     ''' </summary>
     Public Function CheckDatabase() As Boolean
         Static blnFolderNotFound As Boolean = False
@@ -61,8 +61,8 @@ Public Class clsSystemInfo
         Try
             blnFolderExisted = IO.Directory.Exists(str_drameLioDB_FolderPath)
             If Not blnFolderExisted Then
-                If blnFolderNotFound <> blnFolderExisted Then
-                    blnFolderNotFound = blnFolderExisted
+                If Not blnFolderNotFound Then
+                    blnFolderNotFound = True
                     objMessage.ModelessDisplayAndLog("CheckDatabase() Error: " & _
                     "Database folder " & str_drameLioDB_FolderPath & " was not found.", _
                     "Controller Plus Log")
@@ -86,6 +86,8 @@ Public Class clsSystemInfo
                         "drameLio Database was not found in " & str_drameLioDB_FolderPath & _
                         " folder.", "Controller Plus Log")
                     End If
+                    ' Without a database file there is no database.
+                    blnFolderExisted = False
                 End If
             End If
         Catch ex As Exception
@@ -196,6 +198,8 @@ Public Class clsSystemInfo
             objMessage.ModelessDisplayAndLog(" RetrieveSystemData() Exception: " & E.Message, _
                                                     "Controller Plus Log")
             Return False
+        Finally
+            OleDbConn.Close()
         End Try
 
         Return blnHasRows

@@ -83,6 +83,8 @@ Public Class fclsLoginControllerPlus
             cnTrainLogs.Close()
         Catch ex As Exception
             objLog.ModelessDisplayAndLog("GetUserInfobyUsername() Exception: " & ex.Message, "Controller Plus Log")
+        Finally
+            cnTrainLogs.Close()
         End Try
     End Function
 

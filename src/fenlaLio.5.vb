@@ -292,8 +292,12 @@ Partial Public Class fenlaLio
                 blnDatabaseIsAccessible = False
                 objLog.ModelessDisplayAndLog("LoadDayBellTimetable() Exception on opening " & strTable & " datatable: " & ex.Message, "Controller Plus Log")
                 Exit Function
+            Finally
+                bellConnection.Close()
             End Try
 
+            ' With no row read there is nothing to mark.
+            If Not blnIsLoaded Then Exit Function
             ' Marks the row as adopted with today's date, so later loads of that day return early,
             ' apart from the first load after start.
             objCmd = New OleDbCommand

@@ -288,6 +288,8 @@ Partial Public Class fenlaLio
 				lstboxStatus.Items.Add("Please ensure AlarmDrills datatable is closed.")
 				logControllerMessageAndAddToStatusBox("* LoadDayDrillScheduleAndSetupTimer() Exception 1: " & ex.Message)
 				Exit Function
+			Finally
+				dbConnToAccess.Close()
 			End Try
 
 			' Marks the drill as adopted with today's date, so later auto-checks take the early
@@ -474,8 +476,8 @@ Partial Public Class fenlaLio
 						objAlarmBellSettings = New AlarmBellSettings(objDrillSettings.Name, objDrillSettings.Pattern)
 					Else
 						logControllerMessageAndAddToStatusBox("* The alarm drill: " & strDrillAlarmName & " is not set up.")
-						' Returning here skips GetNextDrillAndRestartSchedulingTimer, so the drill
-						' timer stays stopped for the rest of the day.
+						' The next drill of the day is still scheduled before returning.
+						GetNextDrillAndRestartSchedulingTimer()
 						Exit Sub
 					End If
 					lngBellRingMilliSeconds = objAlarmBellSettings.NextBellItem.RingDurationMilliSec

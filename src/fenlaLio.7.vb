@@ -899,6 +899,8 @@ Partial Public Class fenlaLio
 
                         logControllerMessageAndAddToStatusBox(strMessage)
 
+                    Else
+                        blnAlarmIsRunning = False
                     End If
                 End If
             End If
@@ -947,6 +949,8 @@ Partial Public Class fenlaLio
 
                         logControllerMessageAndAddToStatusBox(strMessage)
 
+                    Else
+                        blnAlarmIsRunning = False
                     End If
 
                 End If
@@ -973,6 +977,8 @@ Partial Public Class fenlaLio
 
                 If StartEmergencyAlarmOrAllClear("Fire Alarm") Then
                     logControllerMessageAndAddToStatusBox("* Fire alarm applied by a local user.")
+                Else
+                    blnAlarmIsRunning = False
                 End If
             End If
         Catch ex As Exception

@@ -69,7 +69,8 @@ Partial Public Class fenlaLio
                 If StartEmergencyAlarmOrAllClear("Lockdown Alarm") Then
                     logControllerMessageAndAddToStatusBox("* Lockdown alarm applied by a local user.")
                 Else
-                    'Nothing is done.
+                    ' A failed start leaves no alarm running.
+                    blnAlarmIsRunning = False
                 End If
             End If
         Catch ex As Exception
@@ -282,13 +283,15 @@ Partial Public Class fenlaLio
                 blnDatabaseIsAccessible = False
                 logControllerMessageAndAddToStatusBox("LoadAlarmDataByDeviceTypeAndSetNameList() Exception: " & ex.Message)
                 Return False
+            Finally
+                myConn.Close()
             End Try
 
             If intAlarmDeviceType <> 3 Then
                 blnResult = ResetAlarmSettingsAdoptedInDB(blnIsBellAlarmDevice)
             Else
                 blnResult = ResetAlarmSettingsAdoptedInDB(blnBellAlarmYes)
-                blnResult = ResetAlarmSettingsAdoptedInDB(blnBellAlarmNO)
+                blnResult = ResetAlarmSettingsAdoptedInDB(blnBellAlarmNO) And blnResult
             End If
 
             ''show the updated status
@@ -358,6 +361,8 @@ Partial Public Class fenlaLio
             lstboxStatus.Items.Add("Please ensure Alarm datatable is closed.")
             logControllerMessageAndAddToStatusBox("* UpdateAlarmAdoptedInDB() Exception: " & ex.Message & " when open Alarm datatable for updating Settings_Adopted.")
             Return False
+        Finally
+            objAlarmConn.Close()
         End Try
 
         Return True

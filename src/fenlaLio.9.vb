@@ -265,7 +265,7 @@ Partial Public Class fenlaLio
 
         strUsername = strUsernm.Trim
         If strUsername.Length >= 2 Then
-            strUsername.ToLower()
+            strUsername = strUsername.ToLower()
             Try
                 Dim user As New User()
                 user = GetUserInfobyUsername(strUsername)
@@ -378,6 +378,8 @@ Partial Public Class fenlaLio
             logAlarmMessageAndAddToStatusBox("* GetUserInfobyUsername() Exception: " & e.Message)
 
             Return Nothing
+        Finally
+            objConnection.Close()
         End Try
 
         Return user
@@ -486,8 +488,8 @@ Partial Public Class fenlaLio
         End Try
     End Sub
     Public Sub CloseClientSocketsAndClearAllDictionaries()
-        For Each item In ID_ConnetionStartTime_dict
-            ID_Socket_dict.Item(item.Key).Close()
+        For Each item In ID_Socket_dict
+            item.Value.Close()
         Next
         ID_Socket_dict.Clear()
         ID_Username_dict.Clear()
