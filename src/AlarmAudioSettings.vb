@@ -9,7 +9,7 @@ Public Class AlarmAudioSettings
     Private strAlarmOrAllClearName As String
     Private intLoopNum As Integer
     Private strAudioFileName As String
-    Private objLog As clsMessageLog
+    Private objLog As New clsMessageLog
 
     Public Sub New()
         strAlarmOrAllClearName = ""

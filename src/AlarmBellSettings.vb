@@ -16,7 +16,7 @@ Public Class AlarmBellSettings
     Private ltRingAndPausePeriod As List(Of AlarmBellRingAndPauseDuration)    'ringperiod|pausingperiod|ring...#loop
     Private intIndex As Integer
     Private intPairNum As Integer
-    Private objLog As clsMessageLog
+    Private objLog As New clsMessageLog
     Public Sub New()
         intPairNum = 0
         strAlarmOrAllClearName = ""

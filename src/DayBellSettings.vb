@@ -5,7 +5,7 @@ Public Class DayBellSettings
     Private intBellNum As Integer
     Private intIndex As Integer
     Private ltBells As List(Of BellStartAndDuration)
-    Private objLog As clsMessageLog
+    Private objLog As New clsMessageLog
 
     Public Sub New()
         intDayNo = -1
@@ -141,6 +141,8 @@ Public Class DayBellSettings
 
             End If
         Catch ex As Exception
+            ' Only the bells read before the bad piece are kept and counted.
+            intBellNum = ltBells.Count
             objLog.TraceLog("DayBellSettings::ProcessBellStrings() Exception: " & ex.Message, "Controller Plus Log")
         End Try
         Return intBellNum

@@ -44,6 +44,7 @@ Public Class clsLinkedList
             LastNode.NextNode = CurrentNode
             CurrentNode.PreviousNode = LastNode
             LastNode = CurrentNode
+            intPosition = CurrentNode.intIndex
         End If
     End Sub
 
@@ -141,5 +142,7 @@ Public Class clsLinkedList
         FirstNode = Nothing
         LastNode = Nothing
         CurrentNode = Nothing
+        intNodeCount = 0
+        intPosition = 0
     End Sub
 End Class

@@ -5,7 +5,8 @@ Imports System.IO
 
 Public Class clsMessageLog
 
-    Private str_iBellRootPath As String
+    ' Shared like the log file paths, so a log made without a root writes under the last root given.
+    Private Shared str_iBellRootPath As String
     Private Shared strControllerLogFile As String
     Private Shared strAlarmLogFile As String
     Private Shared strSchedulerLogFile As String

@@ -60,6 +60,9 @@ Partial Public Class fenlaLio
             Static intLastTrafficLightModeIndicator As Integer = -1
             Static blnLastRelayStatus As Boolean = False
             Static blnLastRingtonAudioStatus As Boolean = False
+            ' The light that the bell section last gave, before any lowering for the database.
+            Static intLastBellTrafficLight As Integer = -1
+            Static blnLastAlarmRelayStatus As Boolean = False
 #End Region
 
             ' The indicator starts from the last shown light, so when no section changes it the
@@ -160,6 +163,9 @@ Partial Public Class fenlaLio
                         vbCrLf & "Please ask your system administrator to check iBell database.")
 
                 End Select
+                intLastBellTrafficLight = intTrafficLightModeIndicator
+                ' Green needs the database too.
+                If Not blnLastDatabaseStatus And intTrafficLightModeIndicator = 3 Then intTrafficLightModeIndicator = 2
 
                 If strRelayMessage IsNot "" Then
                     lstboxStatus.Items.Add(strRelayMessage)
@@ -182,6 +188,8 @@ Partial Public Class fenlaLio
                 blnLastDatabaseStatus = blnDatabaseIsAccessible
                 If blnDatabaseIsAccessible Then
                     strDataBaseMessage = "Database is accessible."
+                    ' The light goes back to what the bell section gave.
+                    intTrafficLightModeIndicator = intLastBellTrafficLight
 
 
                 Else
@@ -222,8 +230,10 @@ Partial Public Class fenlaLio
             End If
 
             ' Check alarm device ( electric bell/speaker, etc.) 
-            If intLastAlarmDeviceType <> intAlarmDeviceType Then
+            ' A bell alarm is checked again when its relay comes or goes.
+            If intLastAlarmDeviceType <> intAlarmDeviceType Or (intAlarmDeviceType <> 2 And blnLastAlarmRelayStatus <> blnRelayIsConnected) Then
                 intLastAlarmDeviceType = intAlarmDeviceType
+                blnLastAlarmRelayStatus = blnRelayIsConnected
                 ' The label is cleared first so a fault label remains only if a fault is found
                 ' below.
                 lblAlarmWarning.Text = ""

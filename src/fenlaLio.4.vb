@@ -355,6 +355,9 @@ Partial Public Class fenlaLio
                 If intBellDeviceType <> 1 Then
                     AxWindowsMediaPlayer.Ctlcontrols.stop()
                     AxWindowsMediaPlayer.close()
+                    ' Type 3, and any type while the timetable is paused, rang the relay, so it is
+                    ' switched off too.
+                    If intBellDeviceType = 3 Or blnBellTimetableIsPaused Then TurnOffBellDevice()
 
                 Else
                     TurnOffBellDevice()
@@ -563,8 +566,8 @@ Partial Public Class fenlaLio
                     CheckUpdateTimer.Start()
 
                     blnAlarmIsRunning = False
-                    ' After a resume, the drill flag stays set unless All Clear is running.
-                    blnDrillIsRunning = Not blnAllClearIsRunning
+                    ' After a resume no drill is running.
+                    blnDrillIsRunning = False
 
                     ' Held-back update requests are processed last, after the alarm flags are
                     ' reset.

@@ -101,9 +101,9 @@ Partial Public Class fenlaLio
 			Dim lngInterval As Long = 1000
 			MidnightOperationTimer.Stop()
 			If dtDiff.TotalSeconds > 10 Then
-				lngInterval = dtDiff.TotalSeconds - 2
+				lngInterval = (dtDiff.TotalSeconds - 2) * 1000
 			ElseIf dtDiff.TotalSeconds < 5 Then
-				lngInterval = dtDiff.TotalSeconds - 1
+				lngInterval = (dtDiff.TotalSeconds - 1) * 1000
 			End If
 			MidnightOperationTimer.Interval = lngInterval
 			MidnightOperationTimer.Start()

@@ -80,6 +80,8 @@ Partial Public Class fenlaLio
                 If intAlarmDeviceType = eAlarmDeviceType.AudioAndBellType Then
                     TurnOnBellDevice()
                     blnRtnValue = True
+                    ' No pattern runs, so the settings of an earlier alarm are not restarted.
+                    Return blnRtnValue
                 Else
                     logControllerMessageAndAddToStatusBox("* Error: The alarm: " & strAlarmName & " is not set up.")
                     Return blnRtnValue

@@ -135,7 +135,8 @@ Partial Public Class fenlaLio
                 blnLockdownAlarmIsSetup = False
                 blnAllClearIsSetup = False
 
-                Dim blnAlarmSettingAdopted As Boolean = False
+                ' Stays True only while every row read is adopted.
+                Dim blnAlarmSettingAdopted As Boolean = True
 
                 'execute the query
                 Dim rMyReader As OleDbDataReader = myComm.ExecuteReader
@@ -153,7 +154,7 @@ Partial Public Class fenlaLio
                         If Not IsDBNull(rMyReader("IsBell_Alarm")) Then
 
                             strAlarmName = rMyReader("Alarm_Name")
-                            blnAlarmSettingAdopted = rMyReader("Settings_Adopted")
+                            blnAlarmSettingAdopted = blnAlarmSettingAdopted And rMyReader("Settings_Adopted")
 
                             strAlarmPattern = rMyReader("Alarm_Pattern")
 
@@ -598,6 +599,8 @@ Partial Public Class fenlaLio
                     Continue Do
                 End If
 
+                ' A client that sends nothing must not hold up the others: the read gives up after 5 s.
+                objSocket.ReceiveTimeout = 5000
                 ' Read the data stream from the client.  Set the read pointer to the beginning of the stream.
                 Dim intBytesRead As Integer = ntwkStream.Read(bytes, 0, Math.Min(bytes.Length, objSocket.ReceiveBufferSize))
                 ' Translate data bytes to a ASCII string.

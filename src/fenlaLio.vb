@@ -209,6 +209,9 @@ Partial Public Class fenlaLio
             ProcessMobileAlarmSetting(blnIsMobileAlarmSet)
         Catch ex As Exception
             objLog.TraceLog("BellController_Load() Exception: " & ex.Message, "Controller Plus Log")
+            ' A half-set-up controller rings nothing, so it closes like the other failed starts.
+            blnControllerIsClosing = True
+            Close()
         End Try
     End Sub
 

@@ -13,6 +13,13 @@ Public Class AlarmTests
             Assert.Equal("Fire", FireButton(objForm).Text)
             Assert.Equal("Lockdown", objForm.btnLockdown.Text)
 
+            ' A changed alarm reloads the list even when the last row read is adopted.
+            Controller.Sql(strRoot, "INSERT INTO Alarm (Alarm_Name, Alarm_Pattern, IsBell_Alarm) VALUES ('Flood', '1+1|#1', 1)")
+            Assert.True(CallMethod(objForm, "LoadAlarmDataByDeviceTypeAndSetNameList", False))
+            Controller.Sql(strRoot, "UPDATE Alarm SET Alarm_Name = 'Earthquake', Settings_Adopted = 0 WHERE Alarm_Name = 'Evacuation' AND IsBell_Alarm = 1")
+            Assert.True(CallMethod(objForm, "LoadAlarmDataByDeviceTypeAndSetNameList", False))
+            Assert.Equal({"Earthquake", "Flood"}, objForm.lstboxAlarmNames.Items.Cast(Of String)())
+
             Controller.Sql(strRoot, "DELETE FROM Alarm WHERE Alarm_Name = 'Fire' AND IsBell_Alarm = 1")
             Assert.True(CallMethod(objForm, "LoadAlarmDataByDeviceTypeAndSetNameList", True))
             Assert.Equal("X Fire", FireButton(objForm).Text)
@@ -34,6 +41,7 @@ Public Class AlarmTests
         Relay.Start()
         Dim strRoot As String = Controller.NewRootWithDatabase()
         Controller.ShortenBellAlarms(strRoot)
+        Controller.AddDrillDay(strRoot, Now.AddMinutes(5), Now.AddMinutes(6))
         Dim objForm As Controller = Controller.Open(strRoot)
         Try
             Answers.Enqueue("Yes")
@@ -54,9 +62,12 @@ Public Class AlarmTests
             Assert.Contains("All Clear is run by a local user.", ltLines)
             Assert.Contains("* Fire alarm applied by a local user. - ", File.ReadAllText(Directory.GetFiles(Path.Combine(strRoot, "Log Files", "Controller Plus Log"))(0)))
 
+            ' The user resumes the drill schedule before the timetable resumes itself.
+            objForm.btnPauseOrResumeDrillSchedule.PerformClick()
             CallMethod(objForm, "ResumeDrillScheduleTimer_Tick", objForm, EventArgs.Empty)
             Assert.Equal("Pause Bell Timetable", objForm.btnPauseOrResumeTimetable.Text)
             Assert.Equal("Pause Drill Schedule", objForm.btnPauseOrResumeDrillSchedule.Text)
+            Assert.False(CBool(Field(objForm, "blnDrillIsRunning")))
         Finally
             objForm.Quit()
             Relay.Stop()
@@ -86,18 +97,29 @@ Public Class AlarmTests
 
     <Fact>
     Public Sub StartAlarmRunsTheSelectedAlarmOrAsksForOne()
-        Dim objForm As Controller = Controller.Open(Controller.NewRootWithDatabase())
+        Dim strRoot As String = Controller.NewRootWithDatabase()
+        Controller.Sql(strRoot, "UPDATE SystemInfo SET Alarm_Device_Type = 3")
+        Controller.Sql(strRoot, "INSERT INTO Alarm (Alarm_Name, Alarm_Pattern, IsBell_Alarm) VALUES ('Earthquake', 'Evacuation.wav|#1', 0)")
+        Dim objForm As Controller = Controller.Open(strRoot)
         Try
             objForm.btnStartAlarm.PerformClick()
             Assert.True(WaitFor(Function() Messages.Count = 1))
             Assert.StartsWith("Please select an alarm name", Messages(0))
 
-            objForm.lstboxAlarmNames.SelectedIndex = 0
+            objForm.lstboxAlarmNames.SelectedIndex = 1
             Answers.Enqueue("Yes")
             CallMethod(objForm, "lstboxAlarmNames_DoubleClick", objForm, EventArgs.Empty)
             Assert.True(WaitFor(Function() StatusLines(objForm).Contains("Evacuation was started by local user.")))
             Assert.True(CBool(Field(objForm, "blnAlarmIsRunning")))
             Assert.True(objForm.BellSchedulingTimer.Enabled)
+
+            ' An alarm with no bell pattern switches the bell on and leaves the last pattern stopped.
+            objForm.lstboxAlarmNames.SelectedIndex = 0
+            Answers.Enqueue("Yes")
+            objForm.btnStartAlarm.PerformClick()
+            Assert.True(WaitFor(Function() StatusLines(objForm).Contains("Earthquake was started by local user.")))
+            Assert.False(objForm.BellSchedulingTimer.Enabled)
+            Assert.DoesNotContain("* Error: The alarm: Earthquake is not set up.", StatusLines(objForm))
         Finally
             objForm.Quit()
         End Try

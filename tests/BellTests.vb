@@ -23,6 +23,11 @@ Public Class BellTests
             Assert.Equal(2, ltLines.Where(Function(l) l = "Bell rington started.").Count())
             Assert.Equal(2, ltLines.Where(Function(l) l = "Bell rington stopped.").Count())
             Assert.Equal(True, Controller.Sql(strRoot, "SELECT Settings_Adopted FROM SpecificDayOdd UNION ALL SELECT Settings_Adopted FROM SpecificDayEven"))
+
+            ' A ring cut short by a bell of no length switches the relay off too.
+            CallMethod(objForm, "RunBell", 1000L)
+            CallMethod(objForm, "RunBell", 0L)
+            Assert.True(WaitFor(Function() Relay.Commands() = "FF0101FF0100FF0101FF0100FF0101FF0100"))
         Finally
             objForm.Quit()
             Relay.Stop()
@@ -109,6 +114,7 @@ Public Class BellTests
             Assert.Contains("* USB relay is Not connnected.", StatusLines(objForm))
             Assert.Equal(Color.FromArgb(220, 0, 0), CType(objForm.pctrboxIndictorRGY.Image, Bitmap).GetPixel(1, 1))
             Assert.False(objForm.btnRingOrStopBell.Enabled)
+            Assert.Equal("Bell Alarm Fault", objForm.lblAlarmWarning.Text)
             Assert.Equal(10000, objForm.RelayCheckingTimer.Interval)
 
             Relay.Start()

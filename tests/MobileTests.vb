@@ -80,6 +80,10 @@ Public Class MobileTests
             Assert.Equal("Info|Empty username or password is invalid.|0$", Ask("Login|administrator&|0$"))
             Assert.Equal("Info|Session ended.|0$", Ask("AlarmOption|Fire Alarm|12345$"))
             Assert.Equal("Info|Invalid request|iBell@l@rmServer2o14$", Ask("Login|administrator&admin|0"))
+            ' A client that sends nothing holds up the next one only for a while.
+            Using objSilent As New TcpClient("127.0.0.1", 1954)
+                Assert.Matches("^Reply\|Verified\|\d+\$$", Ask("Login|administrator&admin|0$"))
+            End Using
 
             Dim strID As String = LogIn("administrator", "admin")
             Ask("Logout|0|" & strID & "$", False)

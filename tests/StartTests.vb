@@ -22,6 +22,7 @@ Public Class StartTests
             Assert.Equal({"The application is closing.", "ValidateLicenseAndActivation failed."}, Messages)
             Dim strLog As String = File.ReadAllText(Directory.GetFiles(Path.Combine(strLogs, "Controller Plus Log"))(0))
             Assert.Contains("ValidateLicenseAndActivation failed.", strLog)
+            Assert.Contains("CheckDatabase() Error: Database folder " & strRoot & "/Database was not found.", strLog)
             Assert.DoesNotContain("------ iBell Controller Plus starting ------", strLog)
         Finally
             If Directory.Exists(strDatabase) Then Directory.Delete(strDatabase, True)

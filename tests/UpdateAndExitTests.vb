@@ -62,7 +62,9 @@ Public Class UpdateAndExitTests
     <Fact>
     Public Sub TimedChecksApplyChangesAndFollowTheDatabase()
         Dim strRoot As String = Controller.NewRootWithDatabase()
+        Controller.Sql(strRoot, "UPDATE SystemInfo SET Bell_Device_Type = 2")
         Dim objForm As Controller = Controller.Open(strRoot)
+        Dim fnLight As Func(Of Color) = Function() CType(objForm.pctrboxIndictorRGY.Image, Bitmap).GetPixel(1, 1)
         Try
             Controller.AddBellDay(strRoot, "1@" & Now.AddMinutes(2).ToString("HH:mm:ss") & "^5|")
             Controller.Sql(strRoot, "INSERT INTO Alarm (Alarm_Name, Alarm_Pattern, IsBell_Alarm) VALUES ('Earthquake', '1+1|#1', 1)")
@@ -74,13 +76,22 @@ Public Class UpdateAndExitTests
             Assert.Equal("Yes", objForm.txtboxMobileAlarmNote.Text)
 
             Dim strDatabase As String = Path.Combine(strRoot, "Database")
+            CallMethod(objForm, "DatabaseCheckingTimer_Tick", objForm, EventArgs.Empty)
             Directory.Move(strDatabase, strDatabase & ".away")
             CallMethod(objForm, "DatabaseCheckingTimer_Tick", objForm, EventArgs.Empty)
             Assert.Contains("* Warning: Database is Not accessible.", StatusLines(objForm))
             Assert.Equal(5000, objForm.DatabaseCheckingTimer.Interval)
+            Assert.Equal(Color.FromArgb(230, 200, 0), fnLight())
             Directory.Move(strDatabase & ".away", strDatabase)
             CallMethod(objForm, "DatabaseCheckingTimer_Tick", objForm, EventArgs.Empty)
             Assert.Equal("Database is accessible.", StatusLines(objForm).Last(Function(l) l.StartsWith("Database") OrElse l.StartsWith("* Warning: Database")))
+            Assert.Equal(Color.FromArgb(0, 180, 0), fnLight())
+
+            ' A day without its midnight load arms the midnight timer for 2 s before 23:59:59.
+            SetField(objForm, "dtMidnightOperationDate", Today.AddDays(-1))
+            CallMethod(objForm, "CheckUpdateTimer_Tick", objForm, EventArgs.Empty)
+            Dim dtLoad As Date = Today.AddDays(1).AddSeconds(-3)
+            Assert.InRange(objForm.MidnightOperationTimer.Interval, (dtLoad - Now).TotalMilliseconds - 4000, (dtLoad - Now).TotalMilliseconds + 1000)
 
             ' Before the last seconds of the day the midnight timer only re-arms itself for them.
             CallMethod(objForm, "MidnightOperationTimer_Tick", objForm, EventArgs.Empty)
