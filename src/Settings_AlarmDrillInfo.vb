@@ -1,5 +1,3 @@
-Imports drameLio_Plus_Lib
-Imports drameLio_Plus_Lib.clsMessageLog
 
 
 Public Class DayDrillSettings

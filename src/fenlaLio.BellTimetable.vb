@@ -1,6 +1,4 @@
 Imports System.Data.OleDb
-Imports iBell.Classes
-Imports iBell.iBell_Functions
 Imports System.Threading
 Imports WMPLib
 

@@ -1,9 +1,7 @@
-Imports iBell.iBell_PlusMethods
 Imports System.Drawing
 Imports System.Data.OleDb
 Imports System.Threading
 Imports System.IO.Ports
-Imports iBell_Plus_Lib.iBell_PlusMethods
 Imports System.Management
 Imports System.Net
 Imports System.Net.Sockets
