@@ -238,8 +238,7 @@ Public Class AlarmDrillInfo
 
     Public ReadOnly Property GetRecentDrillNameTimePair As DrillTypeNameTime
         Get
-            Dim ntpMsg As New DrillTypeNameTime
-            Dim hr = Today.Minute
+            Dim ntpMsg As DrillTypeNameTime
 
             ' At the end the index goes back to the last entry instead of wrapping. Later
             ' calls keep returning Nothing until the index is reset.

@@ -160,7 +160,7 @@ Public Class fclsLoginControllerPlus
 
 
         Try
-            Dim sfUser As New User
+            Dim sfUser As User
             sfUser = GetUserInfobyUsername(strLoginName)
 
             If Not (sfUser Is Nothing) Then

@@ -1,7 +1,6 @@
 Partial Public Class fenlaLio
     Inherits System.Windows.Forms.Form
 
-    Private str_drameLioRoot As String
 
     Private blnIsMobileAllClearRequest As Boolean
     Private blnIsMobileAlarmUser As Boolean
@@ -68,7 +67,7 @@ Partial Public Class fenlaLio
         Try
             PauseBellTimetableAndDrillScheduleAutomatically()
 
-            Dim objAlarm As New BellAlarmNamePattern
+            Dim objAlarm As BellAlarmNamePattern
             ' Get the time pattern for the bell alarm by name (alarm name)
             objAlarm = GetBellAlarmNamePatternByName(strAlarmName)
 
@@ -92,7 +91,6 @@ Partial Public Class fenlaLio
             ' The pattern needs at least one ring/pause pair and a next item; otherwise the alarm
             ' is reported as not set up.
             If objAlarmBellSettings.RingPausePairNum > 0 Then
-                Dim objDrillBell As New AlarmBellRingAndPauseDuration
                 If objAlarmBellSettings.NextBellItem IsNot Nothing Then
                     lngBellRingMilliSeconds = objAlarmBellSettings.CurrentBellItem.RingDurationMilliSec
 
@@ -123,10 +121,8 @@ Partial Public Class fenlaLio
     Private Function RunAudioAlarm(ByVal strAlarmName As String) As Boolean
         Dim blnRtnValue As Boolean = False
 
-        objAlarmAudioSettings = New AlarmAudioSettings()
         objAlarmAudioSettings = GetAudioAlarm_AllClearSettingsByName(strAlarmName)
 
-        Dim str_drameLioAudioFile As String = str_drameLioRoot & ("\Audio Files\") & objAlarmAudioSettings.AudioFileName
 
         Dim blnResult As Boolean = StartAudioAlarm(objAlarmAudioSettings)
         If Not blnResult Then
@@ -239,7 +235,6 @@ Partial Public Class fenlaLio
                     End If
 
                     If objAlarmBellSettings.RingPausePairNum > 0 Then
-                        Dim objBellRingAndPause As New AlarmBellRingAndPauseDuration
                         If objAlarmBellSettings.NextBellItem IsNot Nothing Then
                             lngBellRingMilliSeconds = objAlarmBellSettings.CurrentBellItem.RingDurationMilliSec
                             BellSchedulingTimer.Stop()
@@ -264,10 +259,8 @@ Partial Public Class fenlaLio
                 ' The audio paths schedule the resume of drills and timetable right away; the
                 ' bell-only path does not.
                 Case eAlarmDeviceType.AudioType
-                    objAlarmAudioSettings = New AlarmAudioSettings()
                     objAlarmAudioSettings = GetAudioAlarm_AllClearSettingsByName(strAllClear)
 
-                    Dim str_drameLioAudioFile As String = str_drameLioRoot & ("\Audio Files\") & objAlarmAudioSettings.AudioFileName
 
                     Dim blnResult As Boolean = StartAudioAlarm(objAlarmAudioSettings)
                     If blnResult Then
@@ -281,10 +274,8 @@ Partial Public Class fenlaLio
 
                 Case eAlarmDeviceType.AudioAndBellType
                     'Alarm audio process
-                    objAlarmAudioSettings = New AlarmAudioSettings()
                     objAlarmAudioSettings = GetAudioAlarm_AllClearSettingsByName(strAllClear)
 
-                    Dim str_drameLioAudioFile As String = str_drameLioRoot & ("\Audio Files\") & objAlarmAudioSettings.AudioFileName
 
                     Dim blnResult As Boolean = StartAudioAlarm(objAlarmAudioSettings)
                     If blnResult Then
@@ -312,7 +303,6 @@ Partial Public Class fenlaLio
                         objAlarmBellSettings = New AlarmBellSettings(objAlarmBellNamePattern.Name, objAlarmBellNamePattern.Pattern)
 
                         If objAlarmBellSettings.RingPausePairNum > 0 Then
-                            Dim objBellRingAndPause As New AlarmBellRingAndPauseDuration
                             If objAlarmBellSettings.NextBellItem IsNot Nothing Then
                                 lngBellRingMilliSeconds = objAlarmBellSettings.CurrentBellItem.RingDurationMilliSec
 

@@ -217,7 +217,7 @@ Partial Public Class fenlaLio
                     If blnIsFirstTimeLoadedAlarmFormData Or blnReloadAlarmNameList Or Not blnAlarmSettingAdopted Then
                         lstboxAlarmNames.Items.Clear()
 
-                        Dim ltAlarmNameList As New List(Of String)
+                        Dim ltAlarmNameList As List(Of String)
                         If intAlarmDeviceType = 1 Then
                             ltAlarmNameList = ltBellAlarmNames
                         Else
@@ -541,7 +541,7 @@ Partial Public Class fenlaLio
         Dim objTcpListener As TcpListener = New TcpListener(localAddr, intcstPort)
 
         'TcpClient object provides client connections. A TcpListener can also provide client connections when you call AcceptTcpClient()
-        Dim objSocket As New TcpClient
+        Dim objSocket As TcpClient
 
         Dim intCurrentConnectionId As Integer = 0
         Dim strNewConnMessage As String = ""

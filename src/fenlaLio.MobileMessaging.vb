@@ -56,7 +56,6 @@ Partial Public Class fenlaLio
             End Get
         End Property
     End Class
-    Private r As Integer
     Private Structure CopyData
         Dim dwData As IntPtr
         Dim cbData As Integer
@@ -267,7 +266,7 @@ Partial Public Class fenlaLio
         If strUsername.Length >= 2 Then
             strUsername = strUsername.ToLower()
             Try
-                Dim user As New User()
+                Dim user As User
                 user = GetUserInfobyUsername(strUsername)
                 If user Is Nothing Then
                     retVal = -1

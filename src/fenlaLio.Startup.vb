@@ -182,7 +182,7 @@ Partial Public Class fenlaLio
                 i = 1
             Else
                 ' check if mp3 file is available for primary alarm
-                Dim strFireAlarm As Object = strFolder & "/Fire-Alarm"
+                Dim strFireAlarm As String = strFolder & "/Fire-Alarm"
                 If Not (File.Exists(strFireAlarm & ".mp3") OrElse _
                         File.Exists(strFireAlarm & ".wav")) Then
 
@@ -190,7 +190,7 @@ Partial Public Class fenlaLio
                     i = 2
                 End If
 
-                Dim strLockdownAlarm As Object = strFolder & "/Lockdown-Alarm"
+                Dim strLockdownAlarm As String = strFolder & "/Lockdown-Alarm"
                 If Not (File.Exists(strLockdownAlarm & ".mp3") OrElse _
                         File.Exists(strLockdownAlarm & ".wav")) Then
                     ' Reaching here with i <> 0 means the fire alarm was already found missing (i

@@ -339,7 +339,7 @@ Partial Public Class fenlaLio
 #Region "Alarms"
 
 	Public Function GetBellAlarmNamePatternByName(ByVal strName As String) As BellAlarmNamePattern
-		Dim objData As New BellAlarmNamePattern
+		Dim objData As BellAlarmNamePattern
 		objData = Nothing
 		Try
 			If ltBellAlarmNamePattern.Count > 0 Then
@@ -470,7 +470,7 @@ Partial Public Class fenlaLio
 			' audio.
 			If objDayDrillSettings.IsBellMode <> 0 Then        ' Alarm Device is a bell.
 				If blnIsAllClear2nd = False Then
-					Dim objDrillSettings As New BellAlarmNamePattern
+					Dim objDrillSettings As BellAlarmNamePattern
 					objDrillSettings = GetBellAlarmNamePatternByName(strDrillAlarmName)
 					If Not objDrillSettings Is Nothing Then
 						objAlarmBellSettings = New AlarmBellSettings(objDrillSettings.Name, objDrillSettings.Pattern)
@@ -503,7 +503,7 @@ Partial Public Class fenlaLio
 					' A loud horn plays the audio and also rings the bell. Without a pattern it
 					' rings a default bell for 100 s on All Clear, or 60 s otherwise.
 					If intAlarmDeviceType = 3 Then  'Alarm Device is a Loud Horn
-						Dim objDrillSettings As New BellAlarmNamePattern
+						Dim objDrillSettings As BellAlarmNamePattern
 						objDrillSettings = GetBellAlarmNamePatternByName(strDrillAlarmName)
 						If Not objDrillSettings Is Nothing Then
 							objAlarmBellSettings = New AlarmBellSettings(objDrillSettings.Name, objDrillSettings.Pattern)
