@@ -117,8 +117,8 @@ Public Class DayBellSettings
                 Return intBellNum
             End If
 
-            Dim strSplitOnSemColon As String() = Split(strBellString, "|") 'Splits the string sent with a pipe
-            intBellNum = strSplitOnSemColon.Length - 1
+            Dim strSplitOnPipe As String() = Split(strBellString, "|") 'Splits the string sent with a pipe
+            intBellNum = strSplitOnPipe.Length - 1
 
             'if there are actual bell events should be populated ?
             If intBellNum > 0 Then
@@ -128,7 +128,7 @@ Public Class DayBellSettings
                 ltBells.Clear()
                 'Extract the start times and durations from the collection
                 For index As Integer = 0 To intBellNum
-                    strSplitOnAt = Split(strSplitOnSemColon(index), "@")
+                    strSplitOnAt = Split(strSplitOnPipe(index), "@")
 
                     If String.IsNullOrEmpty(strSplitOnAt(0)) = False Then
                         strSplitOnHat = Split(strSplitOnAt(1), "^")

@@ -238,35 +238,35 @@ Public Class AlarmDrillInfo
 
     Public ReadOnly Property GetRecentDrillNameTimePair As DrillTypeNameTime
         Get
-            Dim ntpMsg As DrillTypeNameTime
+            Dim objNameTimePair As DrillTypeNameTime
 
             ' At the end the index goes back to the last entry instead of wrapping. Later
             ' calls keep returning Nothing until the index is reset.
             intIndex += 1
             If intIndex < intNameTimePairNum Then
-                ntpMsg = ltDrillData.GetCurrent()(intIndex)
+                objNameTimePair = ltDrillData.GetCurrent()(intIndex)
             Else
                 intIndex -= 1
-                ntpMsg = Nothing
+                objNameTimePair = Nothing
             End If
-            Return ntpMsg
+            Return objNameTimePair
         End Get
     End Property
 
     Public ReadOnly Property NextDrillNameTimePair As DrillTypeNameTime
         Get
-            Dim ntpMsg As DrillTypeNameTime
+            Dim objNameTimePair As DrillTypeNameTime
 
             ' Behaves the same as GetRecentDrillNameTimePair and does not wrap past the last
             ' pair.
             intIndex += 1
             If intIndex <= intNameTimePairNum - 1 Then
-                ntpMsg = ltDrillData.GetCurrent()(intIndex)
+                objNameTimePair = ltDrillData.GetCurrent()(intIndex)
             Else
                 intIndex -= 1
-                ntpMsg = Nothing
+                objNameTimePair = Nothing
             End If
-            Return ntpMsg
+            Return objNameTimePair
         End Get
     End Property
 #End Region

@@ -30,10 +30,10 @@ Public Class fclsLoginControllerPlus
 
     Private Function GetUserInfobyUsername(ByVal strUserName As String) As User
         GetUserInfobyUsername = Nothing
-        Dim cnTrainLogs As OleDb.OleDbConnection
-        Dim cmdTrainLogs As OleDb.OleDbCommand
+        Dim cnUserAccount As OleDb.OleDbConnection
+        Dim cmdGetUserByName As OleDb.OleDbCommand
         Dim prmParameter As OleDb.OleDbParameter
-        Dim rdrTrainLog As OleDb.OleDbDataReader
+        Dim rdrUser As OleDb.OleDbDataReader
 
         Dim strConnection As String = objSystemInfo.DbConnectionString
 
@@ -44,47 +44,47 @@ Public Class fclsLoginControllerPlus
             Exit Function
         End If
 
-        cnTrainLogs = New OleDb.OleDbConnection(strConnection)
-        cmdTrainLogs = New OleDb.OleDbCommand()
+        cnUserAccount = New OleDb.OleDbConnection(strConnection)
+        cmdGetUserByName = New OleDb.OleDbCommand()
 
         prmParameter = New OleDb.OleDbParameter()
         prmParameter.ParameterName = "inUsername"
         prmParameter.OleDbType = OleDb.OleDbType.Char
         prmParameter.Size = 50
         prmParameter.Value = strUserName
-        cmdTrainLogs.Parameters.Add(prmParameter)
+        cmdGetUserByName.Parameters.Add(prmParameter)
 
-        cmdTrainLogs.Connection = cnTrainLogs
-        cmdTrainLogs.CommandText = gcEXECUTE_ & "spGetUserByName"
+        cmdGetUserByName.Connection = cnUserAccount
+        cmdGetUserByName.CommandText = gcEXECUTE_ & "spGetUserByName"
 
         Try
-            cnTrainLogs.Open()
+            cnUserAccount.Open()
 
-            rdrTrainLog = cmdTrainLogs.ExecuteReader()
+            rdrUser = cmdGetUserByName.ExecuteReader()
 
-            If (rdrTrainLog.HasRows = True And rdrTrainLog.FieldCount > 0) Then
-                rdrTrainLog.Read()
+            If (rdrUser.HasRows = True And rdrUser.FieldCount > 0) Then
+                rdrUser.Read()
                 GetUserInfobyUsername = New User
-                If (IsDBNull(rdrTrainLog.Item("User_Name")) = True) Then
+                If (IsDBNull(rdrUser.Item("User_Name")) = True) Then
                     MsgBox("GetUserInfobyUsername() Error: username is invalid." & vbCrLf & "Plase ask your administrator to check iBell database.")
                     Return Nothing
                 Else
-                    GetUserInfobyUsername.Username = CStr(rdrTrainLog.Item("User_Name"))
+                    GetUserInfobyUsername.Username = CStr(rdrUser.Item("User_Name"))
                 End If
-                If (IsDBNull(rdrTrainLog.Item("Pass_word")) = False) Then
-                    GetUserInfobyUsername.Password = CStr(rdrTrainLog.Item("Pass_word"))
+                If (IsDBNull(rdrUser.Item("Pass_word")) = False) Then
+                    GetUserInfobyUsername.Password = CStr(rdrUser.Item("Pass_word"))
                 End If
-                If (IsDBNull(rdrTrainLog.Item("User_Type")) = False) Then
-                    GetUserInfobyUsername.UserType = CInt(rdrTrainLog.Item("User_Type"))
+                If (IsDBNull(rdrUser.Item("User_Type")) = False) Then
+                    GetUserInfobyUsername.UserType = CInt(rdrUser.Item("User_Type"))
                 End If
-                rdrTrainLog.Close()
+                rdrUser.Close()
             End If
 
-            cnTrainLogs.Close()
+            cnUserAccount.Close()
         Catch ex As Exception
             objLog.ModelessDisplayAndLog("GetUserInfobyUsername() Exception: " & ex.Message, "Controller Plus Log")
         Finally
-            cnTrainLogs.Close()
+            cnUserAccount.Close()
         End Try
     End Function
 
@@ -160,11 +160,11 @@ Public Class fclsLoginControllerPlus
 
 
         Try
-            Dim sfUser As User
-            sfUser = GetUserInfobyUsername(strLoginName)
+            Dim objUser As User
+            objUser = GetUserInfobyUsername(strLoginName)
 
-            If Not (sfUser Is Nothing) Then
-                If (strPassword = sfUser.Password) Then
+            If Not (objUser Is Nothing) Then
+                If (strPassword = objUser.Password) Then
                     blnValidUser = True
                 End If
             End If

@@ -477,7 +477,7 @@ Partial Public Class fenlaLio
             End If
 
             If lstboxStatus.InvokeRequired Then
-                Dim d As New PauseBellTimetableMaticallyCallback(AddressOf PauseBellTimetableAutomatically)
+                Dim d As New PauseBellTimetableAutomaticallyCallback(AddressOf PauseBellTimetableAutomatically)
                 Invoke(d, strMessage)
 
             Else

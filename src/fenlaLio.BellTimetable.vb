@@ -227,19 +227,19 @@ Partial Public Class fenlaLio
             objCmd.CommandText = strSelectCmdText
             ' OLE DB passes parameters by position, so the Add calls must follow the procedure's
             ' parameter order: day number, then year.
-            Dim para As New OleDbParameter
-            Dim parb As New OleDbParameter
-            para.ParameterName = "inDayNo"
-            para.OleDbType = OleDbType.Integer
-            para.Size = 20
-            para.Value = intDayNo
-            objCmd.Parameters.Add(para)
+            Dim parDayNo As New OleDbParameter
+            Dim parYearNo As New OleDbParameter
+            parDayNo.ParameterName = "inDayNo"
+            parDayNo.OleDbType = OleDbType.Integer
+            parDayNo.Size = 20
+            parDayNo.Value = intDayNo
+            objCmd.Parameters.Add(parDayNo)
 
-            parb.ParameterName = "inYearNo"
-            parb.OleDbType = OleDbType.Integer
-            parb.Size = 20
-            parb.Value = intYearNo
-            objCmd.Parameters.Add(parb)
+            parYearNo.ParameterName = "inYearNo"
+            parYearNo.OleDbType = OleDbType.Integer
+            parYearNo.Size = 20
+            parYearNo.Value = intYearNo
+            objCmd.Parameters.Add(parYearNo)
 
             Try
                 bellConnection.Open()
@@ -541,10 +541,10 @@ Partial Public Class fenlaLio
 
     Protected Overrides ReadOnly Property CreateParams() As System.Windows.Forms.CreateParams
         Get
-            Dim Pram As System.Windows.Forms.CreateParams = MyBase.CreateParams
+            Dim objCreateParams As System.Windows.Forms.CreateParams = MyBase.CreateParams
             ' OR keeps the base class styles and adds one more bit.
-            Pram.ClassStyle = Pram.ClassStyle Or 512
-            Return Pram
+            objCreateParams.ClassStyle = objCreateParams.ClassStyle Or 512
+            Return objCreateParams
         End Get
     End Property
 

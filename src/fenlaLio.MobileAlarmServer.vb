@@ -672,8 +672,8 @@ Partial Public Class fenlaLio
                             dsData.Store(strClientMessage, intCurrentConnectionId, objSocket)
 
                             'Start a new thread to process the data
-                            Dim aThd As New Thread(AddressOf processLoginInfo)
-                            aThd.Start()
+                            Dim thdLoginInfo As New Thread(AddressOf processLoginInfo)
+                            thdLoginInfo.Start()
 
                         '-- End
 
@@ -713,8 +713,8 @@ Partial Public Class fenlaLio
                                 dsData.Store(strClientMessage, intCurrentConnectionId, objSocket)
 
                                 'Start a new thread to process the data
-                                Dim aThd As New Thread(AddressOf processAlarmInfo)
-                                aThd.Start()
+                                Dim thdAlarmInfo As New Thread(AddressOf processAlarmInfo)
+                                thdAlarmInfo.Start()
                             Catch ex As Exception
                                 logAlarmMessageAndAddToStatusBox("StartMobileAlarmServer(): Exception 1: " & ex.Message)
                                 Continue Do

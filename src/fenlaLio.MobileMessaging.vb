@@ -65,7 +65,7 @@ Partial Public Class fenlaLio
     Private Sub processLoginInfo()
         Dim intConnectionID As Integer = dsData.CnnID
         Dim strAlarmUserName As String = ""
-        Dim strSever As String
+        Dim strServerReply As String
 
         Dim clientSocket = dsData.ClientSocket
 
@@ -97,15 +97,15 @@ Partial Public Class fenlaLio
                 ID_LoginCount_dict.Item(intConnectionID) = 1
             End If
 
-            Dim str() As String
-            str = Split(dsData.UserData, "&")
-            If str.Length <> 2 Then
+            Dim strLoginParts() As String
+            strLoginParts = Split(dsData.UserData, "&")
+            If strLoginParts.Length <> 2 Then
                 sendReply(strcstInvalidData, clientSocket)
                 logAlarmMessageAndAddToStatusBox("* processLoginInfo() Error: Invalid login format.")
                 Return
             Else
-                strAlarmUserName = str(0)
-                Dim strAlarmPassword As String = str(1)
+                strAlarmUserName = strLoginParts(0)
+                Dim strAlarmPassword As String = strLoginParts(1)
                 If String.IsNullOrEmpty(strAlarmUserName) Then
                     sendReply(strcstInfoEmptyUsernameOrPassword, clientSocket)
                     logAlarmMessageAndAddToStatusBox("The mobile alarm username is empty.")
@@ -121,7 +121,7 @@ Partial Public Class fenlaLio
 
                 Dim loginVerification As Integer = verifyAlarmLogin(strAlarmUserName, strAlarmPassword, intConnectionID)
 
-                strSever = strcstReplyPrefix
+                strServerReply = strcstReplyPrefix
 
                 If loginVerification = 1 Then
                     If ID_Verification_dict.ContainsKey(intConnectionID) Then
@@ -134,7 +134,7 @@ Partial Public Class fenlaLio
                     End If
                     ID_ConnetionStartTime_dict.Item(intConnectionID) = Now
 
-                    strSever &= "Verified"
+                    strServerReply &= "Verified"
                     str_log = "Verified"
 
                     logAlarmMessageAndAddToStatusBox("The mobile alarm user: " & strAlarmUserName & " logged in.")
@@ -145,7 +145,7 @@ Partial Public Class fenlaLio
                     ID_Verification_dict.Item(intConnectionID) = False
 
                     ' Server replied
-                    strSever &= strcstIncorrectLoginInfo
+                    strServerReply &= strcstIncorrectLoginInfo
 
                     str_log = strcstIncorrectLoginInfo
                 ElseIf loginVerification = 0 Then
@@ -154,13 +154,13 @@ Partial Public Class fenlaLio
                     End If
 
                     ' Server replied
-                    strSever &= strcstNoAlarmPermission
+                    strServerReply &= strcstNoAlarmPermission
 
                     str_log = strcstNoAlarmPermission
                 End If
 
-                strSever &= "|" & intConnectionID & "$"
-                sendReply(strSever, clientSocket)
+                strServerReply &= "|" & intConnectionID & "$"
+                sendReply(strServerReply, clientSocket)
                 logAlarmMessageAndAddToStatusBox(str_log & " -- responded to user: " & strAlarmUserName & " on login request.")
             End If
         Catch ex As Exception
@@ -171,7 +171,7 @@ Partial Public Class fenlaLio
         End Try
     End Sub
     Private Sub processAlarmInfo()
-        Dim str As String = "Alarm option not found."
+        Dim strAlarmResult As String = "Alarm option not found."
         Dim succeed As Boolean = False
         Dim intConnectionID As Integer = dsData.CnnID
         Dim usrData As String = dsData.UserData.Trim
@@ -219,20 +219,20 @@ Partial Public Class fenlaLio
                 StartClearAlarm()
                 succeed = True
             Else
-                str = usrData & " was not found"
+                strAlarmResult = usrData & " was not found"
                 succeed = False
             End If
 
             If succeed Then
-                str = usrData & " applied"
+                strAlarmResult = usrData & " applied"
             End If
 
-            Dim strReply As String = strcstReplyPrefix & str & "|" & intConnectionID & "$"
+            Dim strReply As String = strcstReplyPrefix & strAlarmResult & "|" & intConnectionID & "$"
             sendReply(strReply, clientSocket)
             If ID_Username_dict.ContainsKey(intConnectionID) Then
                 strAlarmUser = ID_Username_dict.Item(intConnectionID)
             End If
-            logAlarmMessageAndAddToStatusBox(str & " -- responded to user: " & strAlarmUser & " on alarm request.")
+            logAlarmMessageAndAddToStatusBox(strAlarmResult & " -- responded to user: " & strAlarmUser & " on alarm request.")
         Catch e As Exception
             logControllerMessageAndAddToStatusBox("processAlarmInfo() Exception: " & e.Message)
             objLog.TraceLog("processAlarmInfo() Exception: " & e.Message, "Alarm Log")
@@ -241,15 +241,15 @@ Partial Public Class fenlaLio
     Public Sub processLogoutRequest(ByVal intCnnID As Integer)
         Try
             If ID_Socket_dict.ContainsKey(intCnnID) Then
-                Dim str As String = "The user with connection ID: "
+                Dim strUserText As String = "The user with connection ID: "
                 Dim strAlarmUser = ""
                 If ID_Username_dict.ContainsKey(intCnnID) Then
                     strAlarmUser = ID_Username_dict.Item(intCnnID)
-                    str = "The user: " & strAlarmUser & " with connection ID: "
+                    strUserText = "The user: " & strAlarmUser & " with connection ID: "
                 End If
 
                 RemoveUserInfoByID(intCnnID)
-                logAlarmMessageAndAddToStatusBox(str & intCnnID & " was logout and the user data was removed.")
+                logAlarmMessageAndAddToStatusBox(strUserText & intCnnID & " was logout and the user data was removed.")
             End If
         Catch e As Exception
             logControllerMessageAndAddToStatusBox("processLogoutRequest() Exception: " & e.Message)
@@ -523,7 +523,7 @@ Partial Public Class fenlaLio
     End Sub
 
     Protected Delegate Sub PauseBellTimetableAndDrillScheduleAutomaticallyCallback(ByVal text As String)
-    Protected Delegate Sub PauseBellTimetableMaticallyCallback(ByVal text As String)
+    Protected Delegate Sub PauseBellTimetableAutomaticallyCallback(ByVal text As String)
     Protected Delegate Sub PauseOrResumeBellTimetableByDrillCallback(ByVal text As String)
     Protected Delegate Sub ResumeBellTimetableAndDrillScheduleAutomaticallyCallback(ByVal text As String)
     Protected Delegate Sub ResumeBellTimetableAutomaticallyCallback(ByVal text As String)

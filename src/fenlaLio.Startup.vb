@@ -462,11 +462,11 @@ Partial Public Class fenlaLio
     End Sub
 
     ' Display ballon tip, ballon tip can only be displayed on notifyicon
-    Private Sub ShowStatusInBalloontip(ByVal blnWarming As Boolean, ByVal strMessage As String)
+    Private Sub ShowStatusInBalloontip(ByVal blnWarning As Boolean, ByVal strMessage As String)
 
         Try
             ' Warnings ask for a 9 second display and info messages for 4 seconds.
-            If blnWarming Then
+            If blnWarning Then
                 iBellControllerIcon.BalloonTipIcon = ToolTipIcon.Warning
                 iBellControllerIcon.BalloonTipTitle = "iBell Controller Plus Warning"
                 iBellControllerIcon.BalloonTipText = strMessage

@@ -211,7 +211,7 @@ Partial Public Class fenlaLio
 			inParam_IsBellAlarm.Value = blnIsBellAlarm
 			dbCmd.Parameters.Add(inParam_IsBellAlarm)
 
-			Dim blnAE As Boolean = True
+			Dim blnDrillIsBellAlarm As Boolean = True
 			Dim strDrillSettings As String = ""
 			Dim blnCurrentDrillAdopted As Boolean = False
 			Dim blnFindNextDrill As Boolean = False
@@ -245,9 +245,9 @@ Partial Public Class fenlaLio
 					If rsTodayDrill("IsBell_Alarm") = blnIsBellAlarm Then
 						blnFindNextDrill = True
 						intCurrentDrillID = rsTodayDrill("ID")
-						blnAE = rsTodayDrill("IsBell_Alarm")
+						blnDrillIsBellAlarm = rsTodayDrill("IsBell_Alarm")
 						strDrillSettings = rsTodayDrill("Drill_Settings")
-						objDayDrillSettings = New DayDrillSettings(blnAE, strDrillSettings)
+						objDayDrillSettings = New DayDrillSettings(blnDrillIsBellAlarm, strDrillSettings)
 					End If
 					rsTodayDrill.Close()
 					dbConnToAccess.Close()
