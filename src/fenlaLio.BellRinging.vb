@@ -435,7 +435,7 @@ Partial Public Class fenlaLio
             Catch ex As Exception
                 ' With the audio-only type, a relay failure is ignored and the method goes on to
                 ' log "Bell stopped." For other types it exits before the status lines.
-                If intBellDeviceType <> 2 Then
+                If intBellDeviceType <> eBellDeviceType.AudioBellType Then
                     logControllerMessageAndAddToStatusBox("* Stop Bell error: USB Relay is not connected.")
                     Exit Sub
                 End If
@@ -448,7 +448,7 @@ Partial Public Class fenlaLio
                 spRelaySerialPort.Close()
 
             Catch ex As Exception
-                If intBellDeviceType <> 2 Then
+                If intBellDeviceType <> eBellDeviceType.AudioBellType Then
                     logControllerMessageAndAddToStatusBox("* Stop Bell error: USB Relay is not connected.")
                     Exit Sub
                 End If

@@ -101,7 +101,7 @@ Partial Public Class fenlaLio
 
                 'setting the type of devices
                 Select Case intAlarmDeviceType
-                    Case 1
+                    Case eAlarmDeviceType.BellType
                         blnIsBellAlarmDevice = blnBellAlarmYes
 
                         ltBellAlarmNames = New List(Of String)
@@ -109,7 +109,7 @@ Partial Public Class fenlaLio
 
                         lblSelectOtherAlarm.Text = "Click to select other bell alarm below:"
 
-                    Case 2
+                    Case eAlarmDeviceType.AudioType
                         blnIsBellAlarmDevice = blnBellAlarmNO
 
                         ltAudioAlarmNames = New List(Of String)
@@ -117,7 +117,7 @@ Partial Public Class fenlaLio
 
                         lblSelectOtherAlarm.Text = "Click to select other audio alarm below:"
 
-                    Case 3
+                    Case eAlarmDeviceType.AudioAndBellType
                         blnIsBellAlarmDevice = blnBellAlarmNO
 
                         ltBellAlarmNames = New List(Of String)
@@ -158,7 +158,7 @@ Partial Public Class fenlaLio
 
                             strAlarmPattern = rMyReader("Alarm_Pattern")
 
-                            If intAlarmDeviceType = 1 Then
+                            If intAlarmDeviceType = eAlarmDeviceType.BellType Then
                                 If rMyReader("IsBell_Alarm") = blnIsBellDeviceConst Then
                                     ltBellAlarmNamePattern.Add(New BellAlarmNamePattern(strAlarmName, strAlarmPattern))
 
@@ -172,7 +172,7 @@ Partial Public Class fenlaLio
                                         ltBellAlarmNames.Add(strAlarmName)
                                     End If
                                 End If
-                            ElseIf intAlarmDeviceType = 2 Then
+                            ElseIf intAlarmDeviceType = eAlarmDeviceType.AudioType Then
                                 If rMyReader("IsBell_Alarm") <> blnIsBellDeviceConst Then
                                     ltAlarmAudioSettings.Add(New AlarmAudioSettings(strAlarmName, strAlarmPattern))
 
@@ -186,7 +186,7 @@ Partial Public Class fenlaLio
                                         ltAudioAlarmNames.Add(strAlarmName)
                                     End If
                                 End If
-                            ElseIf intAlarmDeviceType = 3 Then
+                            ElseIf intAlarmDeviceType = eAlarmDeviceType.AudioAndBellType Then
                                 If rMyReader("IsBell_Alarm") = blnIsBellDeviceConst Then
                                     ltBellAlarmNamePattern.Add(New BellAlarmNamePattern(strAlarmName, strAlarmPattern))
 
@@ -218,7 +218,7 @@ Partial Public Class fenlaLio
                         lstboxAlarmNames.Items.Clear()
 
                         Dim ltAlarmNameList As List(Of String)
-                        If intAlarmDeviceType = 1 Then
+                        If intAlarmDeviceType = eAlarmDeviceType.BellType Then
                             ltAlarmNameList = ltBellAlarmNames
                         Else
                             ltAlarmNameList = ltAudioAlarmNames
@@ -288,7 +288,7 @@ Partial Public Class fenlaLio
                 myConn.Close()
             End Try
 
-            If intAlarmDeviceType <> 3 Then
+            If intAlarmDeviceType <> eAlarmDeviceType.AudioAndBellType Then
                 blnResult = ResetAlarmSettingsAdoptedInDB(blnIsBellAlarmDevice)
             Else
                 blnResult = ResetAlarmSettingsAdoptedInDB(blnBellAlarmYes)

@@ -123,7 +123,7 @@ Partial Public Class fenlaLio
 
                 strServerReply = strcstReplyPrefix
 
-                If loginVerification = 1 Then
+                If loginVerification = intcstLoginSucceeded Then
                     If ID_Verification_dict.ContainsKey(intConnectionID) Then
                         ID_Verification_dict.Remove(intConnectionID)
                     End If
@@ -138,7 +138,7 @@ Partial Public Class fenlaLio
                     str_log = "Verified"
 
                     logAlarmMessageAndAddToStatusBox("The mobile alarm user: " & strAlarmUserName & " logged in.")
-                ElseIf loginVerification = -1 Then
+                ElseIf loginVerification = intcstLoginFailed Then
                     If ID_Verification_dict.ContainsKey(intConnectionID) Then
                         ID_Verification_dict.Remove(intConnectionID)
                     End If
@@ -148,7 +148,7 @@ Partial Public Class fenlaLio
                     strServerReply &= strcstIncorrectLoginInfo
 
                     str_log = strcstIncorrectLoginInfo
-                ElseIf loginVerification = 0 Then
+                ElseIf loginVerification = intcstNoPermission Then
                     If ID_Verification_dict.ContainsKey(intConnectionID) Then
                         RemoveUserInfoByID(intConnectionID)
                     End If
@@ -260,7 +260,7 @@ Partial Public Class fenlaLio
         'Return -1: incorrect login info
         'Return 0: do not have permission
         'Return 1: correct login.
-        Dim retVal As Integer = -1
+        Dim retVal As Integer = intcstLoginFailed
 
         strUsername = strUsernm.Trim
         If strUsername.Length >= 2 Then
@@ -269,12 +269,12 @@ Partial Public Class fenlaLio
                 Dim user As User
                 user = GetUserInfobyUsername(strUsername)
                 If user Is Nothing Then
-                    retVal = -1
+                    retVal = intcstLoginFailed
                 ElseIf user.UserType >= 2 Then
                     If strPassword = user.Password Then
                         ' verified the login user info
                         ' login info correct and response to user
-                        retVal = 1
+                        retVal = intcstLoginSucceeded
 
                         If ID_Username_dict.ContainsKey(intCnnID) Then
                             ID_Username_dict.Remove(intCnnID)
@@ -284,15 +284,15 @@ Partial Public Class fenlaLio
 
                         ID_Username_dict.Item(intCnnID) = strUsername
                     Else
-                        retVal = -1
+                        retVal = intcstLoginFailed
                     End If
                 Else
-                    retVal = 0
+                    retVal = intcstNoPermission
                 End If
             Catch ex As Exception
                 logControllerMessageAndAddToStatusBox("verifyAlarmLogin() Exception: " & ex.Message)
                 objLog.TraceLog("verifyAlarmLogin() Exception: " & ex.Message, "Alarm Log")
-                Return 0
+                Return intcstNoPermission
             End Try
         End If
 
@@ -414,7 +414,7 @@ Partial Public Class fenlaLio
             Const SECONDSPERHOUR As Long = 36005
             Const SECONDSPERMINUTE As Long = 60
             intTimeLapsedInSeconds = (dtspnTimeLapsed.Days * SECONDSPERDAY) + (dtspnTimeLapsed.Hours * SECONDSPERHOUR) + (dtspnTimeLapsed.Minutes * SECONDSPERMINUTE) + dtspnTimeLapsed.Seconds
-            If intTimeLapsedInSeconds > 180 Then
+            If intTimeLapsedInSeconds > cstintTimeoutLimit Then
                 bolTimeOut = True
                 RemoveUserInfoByID(intCnnID)
             End If
@@ -448,7 +448,7 @@ Partial Public Class fenlaLio
                 dtspnTimeLapsed = Now.Subtract(conStartTime)
 
                 intTimeLapsedInSeconds = (dtspnTimeLapsed.Days * SECONDSPERDAY) + (dtspnTimeLapsed.Hours * SECONDSPERHOUR) + (dtspnTimeLapsed.Minutes * SECONDSPERMINUTE) + dtspnTimeLapsed.Seconds
-                If intTimeLapsedInSeconds > 180 Then
+                If intTimeLapsedInSeconds > cstintTimeoutLimit Then
                     lstCnnIDRemove.Add(intCnnID)
                 End If
             Next

@@ -172,14 +172,14 @@ Partial Public Class fenlaLio
     End Function
 
     Private Function CheckAlarmAudioFile() As Integer
-        Dim i As Integer = 0
+        Dim i As Integer = gintAudioReady
         ' The flag stays False on every path except i = 0, including when an exception is thrown.
         blnAlarmAudioIsAccessible = False
         Try
             Dim strFolder As String = str_iBellRoot & "/Audio Files"
 
             If Not Directory.Exists(strFolder) Then
-                i = 1
+                i = gintNoAudioFolder
             Else
                 ' check if mp3 file is available for primary alarm
                 Dim strFireAlarm As String = strFolder & "/Fire-Alarm"
@@ -187,7 +187,7 @@ Partial Public Class fenlaLio
                         File.Exists(strFireAlarm & ".wav")) Then
 
                     blnAlarmAudioIsAccessible = False
-                    i = 2
+                    i = gintNoFireAlarmAudio
                 End If
 
                 Dim strLockdownAlarm As String = strFolder & "/Lockdown-Alarm"
@@ -197,10 +197,10 @@ Partial Public Class fenlaLio
                     ' = 2), so 4 means both files are missing and 3 means only the lockdown file
                     ' is. The results are 0 all present, 1 folder missing, 2 fire alarm only
                     ' missing, 3 lockdown only missing, 4 both missing.
-                    If i <> 0 Then
-                        i = 4
+                    If i <> gintAudioReady Then
+                        i = gintNoFireAndLockdownAudio
                     Else
-                        i = 3
+                        i = gintNoLockdownAudio
                     End If
                 End If
             End If
@@ -208,7 +208,7 @@ Partial Public Class fenlaLio
             objLog.TraceLog("CheckAlarmAudioFile() Exception: " & ex.Message, "Controller Plus Log")
             Return i
         End Try
-        If i = 0 Then
+        If i = gintAudioReady Then
             blnAlarmAudioIsAccessible = True
         End If
         Return i
@@ -416,7 +416,7 @@ Partial Public Class fenlaLio
                 ' reported. Both All Clear names add a time line, and every such stop adds a
                 ' separator.
                 If objDayDrillSettings.CurrentIndex >= 0 AndAlso _
-                    (blnDrillIsRunning And intAlarmDeviceType = 2) Then
+                    (blnDrillIsRunning And intAlarmDeviceType = eAlarmDeviceType.AudioType) Then
                     ' an alarm is completed: report its time
                     If strAlarmName = "All Clear (no signal)" Then
                         ' The alarm is All Clear

@@ -86,16 +86,16 @@ Partial Public Class fenlaLio
                 Select Case intBellDeviceType
                     Case 1      'Electric Bell
                         If blnRelayIsConnected Then
-                            intTrafficLightModeIndicator = 3
+                            intTrafficLightModeIndicator = gcintGreen
                             btnRingOrStopBell.Enabled = True
                             strRelayMessage = "USB relay is connnected."
                             ' A working bell that is also the alarm device clears an earlier alarm
                             ' fault label.
-                            If intAlarmDeviceType = 1 Then  ' Electric bell is the alarm device
+                            If intAlarmDeviceType = eAlarmDeviceType.BellType Then  ' Electric bell is the alarm device
                                 lblAlarmWarning.Text = ""
                             End If
                         Else
-                            intTrafficLightModeIndicator = 1
+                            intTrafficLightModeIndicator = gcintRed
                             btnRingOrStopBell.Enabled = False
                             strRelayMessage = "* USB relay is Not connnected."
                             strStartupWarningMessage = _
@@ -104,14 +104,14 @@ Partial Public Class fenlaLio
 
                     Case 2      'Audio Speaker
                         If CheckRingtonAudioFile() Then
-                            intTrafficLightModeIndicator = 3
+                            intTrafficLightModeIndicator = gcintGreen
                             btnRingOrStopBell.Enabled = True
                             strAudioBellMessage = "Audio bell Is operational."
-                            If intAlarmDeviceType = 2 Then  ' Audio bell is the alarm device
+                            If intAlarmDeviceType = eAlarmDeviceType.AudioType Then  ' Audio bell is the alarm device
                                 lblAlarmWarning.Text = ""
                             End If
                         Else
-                            intTrafficLightModeIndicator = 1
+                            intTrafficLightModeIndicator = gcintRed
                             btnRingOrStopBell.Enabled = False
                             strAudioBellMessage = _
                             "* Audio Bell Is Not operational."
@@ -120,23 +120,23 @@ Partial Public Class fenlaLio
 
                     Case 3      'Bell and Audio
                         If blnRelayIsConnected And CheckRingtonAudioFile() Then
-                            intTrafficLightModeIndicator = 3
+                            intTrafficLightModeIndicator = gcintGreen
                             btnRingOrStopBell.Enabled = True
                             strRelayMessage = _
                             "Both electrical bell And audio bell are operational."
-                            If intAlarmDeviceType = 3 Then  ' Electric bell & Audio bell are the alarm device
+                            If intAlarmDeviceType = eAlarmDeviceType.AudioAndBellType Then  ' Electric bell & Audio bell are the alarm device
                                 lblAlarmWarning.Text = ""
                             End If
 
                         ElseIf Not blnRelayIsConnected And Not CheckRingtonAudioFile() Then
-                            intTrafficLightModeIndicator = 1
+                            intTrafficLightModeIndicator = gcintRed
                             btnRingOrStopBell.Enabled = False
                             strRelayMessage = "* USB relay is Not connnected."
                             strAudioBellMessage = "* Audio bell is Not operational."
                             strStartupWarningMessage = "* Warning: Controller Plus is Not operational."
 
                         ElseIf blnRelayIsConnected And Not CheckRingtonAudioFile() Then
-                            intTrafficLightModeIndicator = 2
+                            intTrafficLightModeIndicator = gcintYellow
                             btnRingOrStopBell.Enabled = True
                             strRelayMessage = _
                             "USB relay is connnected. Controller Plus is partially operational."
@@ -146,7 +146,7 @@ Partial Public Class fenlaLio
                             strStartupWarningMessage = strAudioBellMessage
 
                         ElseIf Not blnRelayIsConnected And CheckRingtonAudioFile() Then
-                            intTrafficLightModeIndicator = 2
+                            intTrafficLightModeIndicator = gcintYellow
                             btnRingOrStopBell.Enabled = True
                             strRelayMessage = _
                             "Audio bell is operational. Controller Plus is partially operational."
@@ -165,7 +165,7 @@ Partial Public Class fenlaLio
                 End Select
                 intLastBellTrafficLight = intTrafficLightModeIndicator
                 ' Green needs the database too.
-                If Not blnLastDatabaseStatus And intTrafficLightModeIndicator = 3 Then intTrafficLightModeIndicator = 2
+                If Not blnLastDatabaseStatus And intTrafficLightModeIndicator = gcintGreen Then intTrafficLightModeIndicator = gcintYellow
 
                 If strRelayMessage IsNot "" Then
                     lstboxStatus.Items.Add(strRelayMessage)
@@ -194,7 +194,7 @@ Partial Public Class fenlaLio
 
                 Else
                     ' A database outage lowers green to yellow, and red stays red.
-                    If intTrafficLightModeIndicator = 3 Then intTrafficLightModeIndicator = 2
+                    If intTrafficLightModeIndicator = gcintGreen Then intTrafficLightModeIndicator = gcintYellow
                     strDataBaseMessage = "* Warning: Database is Not accessible."
                     strEventLogMessage = strDataBaseMessage
                 End If
@@ -216,13 +216,13 @@ Partial Public Class fenlaLio
                 Dim strTrafficLightImageFile As String
                 strTrafficLightImageFile = ""
                 Select Case intTrafficLightModeIndicator
-                    Case 3              'Green light mode (high alert)
+                    Case gcintGreen          'Green light mode (high alert)
                         strTrafficLightImageFile = "Green_Light_vtl.bmp"
 
-                    Case 2              'Yello light mode(low alert)
+                    Case gcintYellow         'Yello light mode(low alert)
                         strTrafficLightImageFile = "Yellow_Light_vtl.bmp"
 
-                    Case 1              'Red light mode(not operational/no alerts)
+                    Case gcintRed            'Red light mode(not operational/no alerts)
                         strTrafficLightImageFile = "Red_Light_vtl.bmp"
                 End Select
                 ChangeTrafficLightImage(strTrafficLightImageFile)
@@ -231,7 +231,7 @@ Partial Public Class fenlaLio
 
             ' Check alarm device ( electric bell/speaker, etc.) 
             ' A bell alarm is checked again when its relay comes or goes.
-            If intLastAlarmDeviceType <> intAlarmDeviceType Or (intAlarmDeviceType <> 2 And blnLastAlarmRelayStatus <> blnRelayIsConnected) Then
+            If intLastAlarmDeviceType <> intAlarmDeviceType Or (intAlarmDeviceType <> eAlarmDeviceType.AudioType And blnLastAlarmRelayStatus <> blnRelayIsConnected) Then
                 intLastAlarmDeviceType = intAlarmDeviceType
                 blnLastAlarmRelayStatus = blnRelayIsConnected
                 ' The label is cleared first so a fault label remains only if a fault is found
@@ -240,7 +240,7 @@ Partial Public Class fenlaLio
                 lblAlarmWarning.ForeColor = Color.Crimson
 
                 'Electrical bell
-                If intAlarmDeviceType = 1 Then
+                If intAlarmDeviceType = eAlarmDeviceType.BellType Then
                     If blnRelayIsConnected Then
                         strAlarmLogMessage = "Bell alarm is operational"
                     Else
@@ -258,25 +258,25 @@ Partial Public Class fenlaLio
                 objResult = CheckAlarmAudioFile()
 
                 ' Audio speaker 
-                If intAlarmDeviceType = 2 Then
+                If intAlarmDeviceType = eAlarmDeviceType.AudioType Then
                     ' objResult is Object, so these comparisons are late-bound numeric
                     ' comparisons.
                     Select Case objResult
-                        Case 0
+                        Case gintAudioReady
                             strAlarmLogMessage = "Audio alarm is operational"
-                        Case 1
+                        Case gintNoAudioFolder
                             strAlarmLogMessage = "* Warning: Audio alarm is Not operational."
                             strAlarmWarningMessage = strAlarmLogMessage
                             lblAlarmWarning.Text = "Audio Alarm Fault"
-                        Case 2
+                        Case gintNoFireAlarmAudio
                             strAlarmLogMessage = "* Warning: Fire audio alarm is Not operational."
                             strAlarmWarningMessage = strAlarmLogMessage
                             lblAlarmWarning.Text = "Fire Audio Alarm Fault"
-                        Case 3
+                        Case gintNoLockdownAudio
                             strAlarmLogMessage = "* Warning: Lockdown audio alarm is Not operational."
                             strAlarmWarningMessage = strAlarmLogMessage
                             lblAlarmWarning.Text = "Lockdown Audio Alarm Fault"
-                        Case 4
+                        Case gintNoFireAndLockdownAudio
                             strAlarmLogMessage = "* Warning: Fire and Lockdown audio alarms are Not operational."
                             strAlarmWarningMessage = strAlarmLogMessage
                             lblAlarmWarning.Text = "Audio Alarm Fault"
@@ -284,21 +284,21 @@ Partial Public Class fenlaLio
                 End If
 
                 ' Alarm or Alarm & Bell
-                If intAlarmDeviceType = 3 Then
-                    If objResult = 0 And blnRelayIsConnected Then
+                If intAlarmDeviceType = eAlarmDeviceType.AudioAndBellType Then
+                    If objResult = gintAudioReady And blnRelayIsConnected Then
                         strAlarmLogMessage = "Alarm is operational"
                         ' For type 3, success is written to the alarm trace log here, while
                         ' failures are logged below through strAlarmWarningMessage.
                         objLog.TraceLog(strAlarmLogMessage, "Alarm Log")
-                    ElseIf objResult <> 0 And blnRelayIsConnected Then
+                    ElseIf objResult <> gintAudioReady And blnRelayIsConnected Then
                         strAlarmLogMessage = "Warning: Audio alarm is Not operational"
                         strAlarmWarningMessage = strAlarmLogMessage
                         lblAlarmWarning.Text = "Audio Alarm Fault"
-                    ElseIf objResult = 0 And Not blnRelayIsConnected Then
+                    ElseIf objResult = gintAudioReady And Not blnRelayIsConnected Then
                         strAlarmLogMessage = "Warning: Bell alarm is Not operational"
                         strAlarmWarningMessage = strAlarmLogMessage
                         lblAlarmWarning.Text = "Bell Alarm Fault"
-                    ElseIf objResult <> 0 And Not blnRelayIsConnected Then
+                    ElseIf objResult <> gintAudioReady And Not blnRelayIsConnected Then
                         strAlarmLogMessage = "Warning: Alarm is Not operational"
                         strAlarmWarningMessage = strAlarmLogMessage
                         lblAlarmWarning.Text = "Alarm Fault"
@@ -439,7 +439,7 @@ Partial Public Class fenlaLio
             Else
                 RelayCheckingTimer.Interval = 10000
                 ' Type 2 uses only the speaker, so a missing relay raises no balloon for it.
-                If Not intBellDeviceType = 2 Then
+                If Not intBellDeviceType = eBellDeviceType.AudioBellType Then
                     ShowStatusInBalloontip(True, _
                     "USB Relay is not connected. Electrical bell is not operational")
                 End If
@@ -549,13 +549,13 @@ Partial Public Class fenlaLio
                     LoadAlarmDataByDeviceTypeAndSetNameList(True)
 
                     Select Case intAlarmDeviceType
-                        Case 1
+                        Case eAlarmDeviceType.BellType
                             txtboxAlarmDevice.Text = "Electric Bell"
 
-                        Case 2
+                        Case eAlarmDeviceType.AudioType
                             txtboxAlarmDevice.Text = "Audio Speaker"
 
-                        Case 3
+                        Case eAlarmDeviceType.AudioAndBellType
                             txtboxAlarmDevice.Text = "Bell & Speaker"
 
                         Case Else

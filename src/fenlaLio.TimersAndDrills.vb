@@ -203,7 +203,7 @@ Partial Public Class fenlaLio
 			dbCmd.Parameters.Add(inParam_Date)
 
 			Dim blnIsBellAlarm As Boolean = False
-			If intAlarmDeviceType = 1 Then blnIsBellAlarm = True
+			If intAlarmDeviceType = eAlarmDeviceType.BellType Then blnIsBellAlarm = True
 			Dim inParam_IsBellAlarm As New OleDbParameter
 			inParam_IsBellAlarm.ParameterName = "inIsBellAlarm"
 			inParam_IsBellAlarm.OleDbType = OleDbType.Boolean
@@ -395,7 +395,7 @@ Partial Public Class fenlaLio
 
 	Private Sub AutoResumeBellTimetableInGivenInterval(ByVal intMilliSec As Integer)
 		' For device type 2 the drill counts as finished once a resume is scheduled.
-		If intAlarmDeviceType = 2 Then blnDrillIsRunning = False
+		If intAlarmDeviceType = eAlarmDeviceType.AudioType Then blnDrillIsRunning = False
 		If btnPauseOrResumeTimetable.Text = "Resume Bell Timetable" Then
 			' Restarting resets the countdown, so the latest request decides when the resume
 			' happens.
@@ -433,7 +433,7 @@ Partial Public Class fenlaLio
 		If lngInterval > 0 Then
 			DrillSchedulingTimer.Interval = lngInterval
 			DrillSchedulingTimer.Start()
-			If intAlarmDeviceType = 2 Then
+			If intAlarmDeviceType = eAlarmDeviceType.AudioType Then
 				Dim strDrillAlarmName As String = objDayDrillSettings.CurrentDrill.Name
 				' All Clear entries close a drill, so they are not announced as the next drill.
 				If strDrillAlarmName <> "All Clear" And strDrillAlarmName <> "All Clear (no signal)" Then
@@ -442,7 +442,7 @@ Partial Public Class fenlaLio
 					CheckAndReduceStatusListboxSize()
 				End If
 			End If
-		ElseIf intAlarmDeviceType = 2 Then
+		ElseIf intAlarmDeviceType = eAlarmDeviceType.AudioType Then
 			blnDrillIsRunning = False
 			AutoResumeBellTimetableInGivenInterval(10000)
 		End If
@@ -502,7 +502,7 @@ Partial Public Class fenlaLio
 
 					' A loud horn plays the audio and also rings the bell. Without a pattern it
 					' rings a default bell for 100 s on All Clear, or 60 s otherwise.
-					If intAlarmDeviceType = 3 Then  'Alarm Device is a Loud Horn
+					If intAlarmDeviceType = eAlarmDeviceType.AudioAndBellType Then  'Alarm Device is a Loud Horn
 						Dim objDrillSettings As BellAlarmNamePattern
 						objDrillSettings = GetBellAlarmNamePatternByName(strDrillAlarmName)
 						If Not objDrillSettings Is Nothing Then

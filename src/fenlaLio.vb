@@ -159,11 +159,11 @@ Partial Public Class fenlaLio
             End Select
             intAlarmDeviceType = objSystemInfo.SystemData.AlarmDeviceType
             Select Case intAlarmDeviceType
-                Case 1
+                Case eAlarmDeviceType.BellType
                     txtboxAlarmDevice.Text = "Electric Bell"
-                Case 2
+                Case eAlarmDeviceType.AudioType
                     txtboxAlarmDevice.Text = "Audio Speaker"
-                Case 3
+                Case eAlarmDeviceType.AudioAndBellType
                     txtboxAlarmDevice.Text = "Bell & Speaker"
                 Case Else
                     logControllerMessageAndAddToStatusBox("Unknown alarm device type " & CStr(intAlarmDeviceType) & vbCrLf & "Please ask your system administrator to check the database.")
@@ -174,7 +174,7 @@ Partial Public Class fenlaLio
             blnIsMobileAlarmSet = objSystemInfo.SystemData.SetMobileAlarm
             ' Only bell type 2 (speaker only) skips the relay. A missing relay is reported but
             ' does not stop start-up, and the 2-second relay check timer starts either way.
-            If intBellDeviceType <> 2 Then
+            If intBellDeviceType <> eBellDeviceType.AudioBellType Then
                 If Not CheckRelayConnection() Then
                     objLog.ModelessDisplayAndLog("USB Serial Port (" & spRelaySerialPort.PortName & ") for the USB relay was not found. " & vbCrLf & "Please make sure the USB relay is plugged in.", "Controller Plus Log")
                 End If
